@@ -74,6 +74,16 @@ Public Class Form1
     Private Sub btnRefresh_Click(sender As Object, e As EventArgs) Handles btnRefresh.Click
         LoadProcesses()
     End Sub
+
+    Private Sub btnEndProcess_Click(sender As Object, e As EventArgs) Handles btnEndProcess.Click
+        If ListView1.SelectedItems.Count = 0 Then Return
+        Try
+            Process.GetProcessById(CInt(ListView1.SelectedItems(0).SubItems(1).Text)).Kill() ' Kolom 2: ID
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
+        End Try
+        LoadProcesses()
+    End Sub
     Private Sub ListView1_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles ListView1.ColumnClick
         If e.Column = SortColumn Then
             If ListView1.Sorting = SortOrder.Ascending Then
