@@ -69,7 +69,7 @@ namespace VersionCheck
                 {
                     VersionCheck = new VersionCheck()
                     {
-                        URL = blogURL
+                        URL = System.Configuration.ConfigurationManager.AppSettings["blogURL"] ?? blogURL
                     };
                     VersionCheck.Completed += Check_Completed;
                     VersionCheck.Execute();
