@@ -347,11 +347,11 @@ namespace TaskManager
 			string oldName = e.OldName;
 			MonitorServiceEntry entry = sender as MonitorServiceEntry;
 			// Renaming a service re-keys it: the entry under the old name is removed and the same
-			// entry is added under the new one. Remove also releases that entry's timer.
+			// entry is added under the new one, keeping its timer.
 			if(entry != null && entry.Service != null && oldName != entry.Service.Name)
 			{
 				// 移除
-				Remove(oldName);
+				Current.Remove(oldName);
 				// 添加
 				Add(entry.Service.Name, entry);
 			}	
