@@ -71,9 +71,11 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub EndProcessEndsSelectedRow()
+    Public Sub EndProcessEndsSelectedRowOnly()
         Dim child As Process = Process.Start("sleep", "60")
         Form.btnRefresh.PerformClick()
+        Form.btnEndProcess.PerformClick()
+        Assert.NotNull(Row(child.Id))
         Row(child.Id).Selected = True
         Form.btnEndProcess.PerformClick()
         Assert.True(child.WaitForExit(5000))
