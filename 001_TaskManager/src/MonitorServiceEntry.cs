@@ -272,6 +272,12 @@ namespace TaskManager
 				timerState.Timer.Change(Timeout.Infinite, timerState.Service.Interval);
 			}
 
+			// A tick that comes after a pause or stop executes nothing and leaves the timer halted.
+			if(timerState != null && (!timerState.Service.IsRunning || timerState.Service.IsPaused))
+			{
+				return;
+			}
+
 			if(timerState != null && timerState.Service != null)
 			{
 				// 执行方法
