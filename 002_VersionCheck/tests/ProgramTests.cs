@@ -18,6 +18,8 @@ namespace VersionCheck.Tests
     public class ProgramTests : IDisposable
     {
         private static readonly Type Program = typeof(MsgDialog).Assembly.GetType("VersionCheck.Program");
+        private static readonly FieldInfo Check = Program.GetField("VersionCheck", BindingFlags.NonPublic | BindingFlags.Static);
+        private static readonly MethodInfo Main = Program.GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static);
         private static readonly string Today = DateTime.Now.ToString("yyyy/MM/dd");
         private readonly string _folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
         private readonly string _config;
@@ -89,7 +91,7 @@ namespace VersionCheck.Tests
                 var timer = new System.Windows.Forms.Timer { Interval = 50, Enabled = true };
                 timer.Tick += delegate
                 {
-                    var check = (VersionCheck)Program.GetField("VersionCheck", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null);
+                    var check = (VersionCheck)Check.GetValue(null);
                     var dialog = Application.OpenForms.OfType<MsgDialog>().FirstOrDefault(f => f.Visible);
                     if (dialog != null && check.Version != null)
                     {
@@ -102,7 +104,7 @@ namespace VersionCheck.Tests
                         Application.Exit();
                     }
                 };
-                Program.GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, null);
+                Main.Invoke(null, null);
                 timer.Dispose();
             });
             thread.SetApartmentState(ApartmentState.STA);
