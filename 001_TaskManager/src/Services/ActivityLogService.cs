@@ -3,6 +3,8 @@ using TaskManager.Data;
 
 namespace TaskManager.Services;
 
+public record ActivityEntry(int Id, DateTime At, string Kind, string Title, string? Detail, int? FileId, int? FolderId);
+
 /// <summary>
 /// A per-space feed of "what's happening" — a running log of everything a
 /// user does with the files: opened, edited, moved, duplicated, converted,

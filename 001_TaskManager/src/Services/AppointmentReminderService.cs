@@ -46,7 +46,7 @@ public class AppointmentReminderService
             // raised again next tick. The title goes out both raw and inside the fixed Message
             // text.
             ReminderDue?.Invoke(new AppointmentReminderNotification(
-                appt.Id, appt.Title, $"⏰ {appt.Title} — حان موعدك!", appt.Sound));
+                appt.Id, appt.Title, $"⏰ {appt.Title} — حان موعدك!", appt.ReminderSound));
             await service.MarkReminderFiredAsync(appt.Id);
         }
     }

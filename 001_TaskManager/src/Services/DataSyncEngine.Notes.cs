@@ -56,8 +56,8 @@ public partial class DataSyncEngine
                 else
                 {
                     await CreateOrUpdateAsync(
-                        () => _client.ListAsync<StickyNoteSyncDto>("sticky-notes", token),
-                        () => _client.CreateAsync<StickyNoteSyncDto, StickyNoteSyncDto>("sticky-notes", dto, token));
+                        () => _client.CreateAsync<StickyNoteSyncDto, StickyNoteSyncDto>("sticky-notes", dto, token),
+                        () => _client.UpdateAsync<StickyNoteSyncDto>("sticky-notes", note.SyncUid!, dto, token));
                 }
                 // Flags change only after the server call returns; a throw leaves the note dirty
                 // for the next cycle.

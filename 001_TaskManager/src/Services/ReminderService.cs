@@ -5,6 +5,8 @@ using Microsoft.Extensions.DependencyInjection;
 
 namespace TaskManager.Services;
 
+public record ReminderNotification(int TaskId, string Title, string? Description, Models.ReminderSoundType Sound);
+
 public class ReminderService
 {
     private readonly IServiceProvider _serviceProvider;

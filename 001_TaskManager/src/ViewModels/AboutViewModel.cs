@@ -36,7 +36,7 @@ public partial class AboutViewModel : ObservableObject
         try
         {
             // Any result other than UpToDate or Available is reported as a connection failure.
-            var check = await _updateService.CheckDetailedAsync(timeout: TimeSpan.FromSeconds(10));
+            var check = await _updateService.CheckDetailedAsync(timeout: TimeSpan.FromSeconds(10), ignoreAttemptLimit: true);
 
             switch (check.Kind)
             {

@@ -3,6 +3,10 @@ using System.Text.Json;
 
 namespace TaskManager.ViewModels;
 
+public enum FolderSortKey { Name, Date, Size, Type }
+
+public enum FolderViewMode { LargeIcons, SmallIcons, Details }
+
 /// <summary>
 /// Per-user persisted state for the Folders screen, so reopening the page lands on the exact folder
 /// the employee was using, with their preferred sort and view mode restored.

@@ -46,6 +46,10 @@ public class TaskTimelineGroup
     public string DateLabel { get; init; } = string.Empty;
 
     public List<TaskItem> Items { get; init; } = new();
+
+    public bool IsToday { get; init; }
+
+    public bool IsPast { get; init; }
 }
 
 public class KanbanColumnView

@@ -51,7 +51,7 @@ public partial class TaskEditDialogViewModel : ObservableObject
     public List<RecurrenceType> RecurrenceOptions { get; } = System.Enum.GetValues<RecurrenceType>().ToList();
     public List<TaskState> StatusOptions { get; } = System.Enum.GetValues<TaskState>().ToList();
 
-    public TaskEditDialogViewModel(string dialogTitle, IEnumerable<Project> projects, IEnumerable<Folder> folders, TaskItem? existing)
+    public TaskEditDialogViewModel(string dialogTitle, IEnumerable<Project> projects, IEnumerable<Folder> folders, TaskItem? existing = null)
     {
         DialogTitle = dialogTitle;
         Projects = new ObservableCollection<Project>(projects);

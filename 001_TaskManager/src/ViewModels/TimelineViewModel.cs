@@ -18,7 +18,7 @@ public partial class TimelineViewModel : ObservableObject
     // ---------------------------------------------------------------------------
 
     /// <summary>Grouped timeline rows displayed by the view.</summary>
-    public ObservableCollection<TimelineGroup> Groups { get; } = new();
+    public ObservableCollection<TaskTimelineGroup> Groups { get; } = new();
 
     [ObservableProperty] private bool _hasNoEvents;
 
@@ -154,7 +154,7 @@ public partial class TimelineViewModel : ObservableObject
         HasNoEvents = Groups.Count == 0;
     }
 
-    private List<TimelineGroup> GroupBy(
+    private List<TaskTimelineGroup> GroupBy(
         Func<TaskItem, DateTime> keySelector,
         Func<DateTime, string>   label,
         DateTime todayKey)
@@ -166,11 +166,11 @@ public partial class TimelineViewModel : ObservableObject
             .Where(t => t.DueDate.HasValue)
             .GroupBy(keySelector)
             .OrderByDescending(g => g.Key)
-            .Select(g => new TimelineGroup
+            .Select(g => new TaskTimelineGroup
             {
                 Date       = g.Key,
                 DateLabel  = label(g.Key),
-                Tasks      = g.OrderBy(t => t.DueDate).ToList(),
+                Items      = g.OrderBy(t => t.DueDate).ToList(),
                 IsToday    = g.Key == todayKey,
                 IsPast     = g.Key <  todayKey
             })
