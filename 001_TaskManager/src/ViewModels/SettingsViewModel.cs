@@ -1,0 +1,226 @@
+using CommunityToolkit.Mvvm.ComponentModel;
+using CommunityToolkit.Mvvm.Input;
+using MaterialDesignThemes.Wpf;
+using Microsoft.Win32;
+using TaskManager.Models;
+using TaskManager.Services;
+using TaskManager.Views.Dialogs;
+
+namespace TaskManager.ViewModels;
+
+/// <summary>
+/// The settings page: the signed-in user's profile, starting with Windows, the PIN lock, room
+/// sharing, the AI assistant and the floating widgets. Each setting is saved as soon as it
+/// changes; the profile is saved by <see cref="SaveProfileCommand"/>.
+/// </summary>
+public partial class SettingsViewModel : ObservableObject
+{
+    private readonly UserSession _session;
+    private readonly AuthService _authService;
+    private readonly StartupRegistryService _startupRegistry;
+    private readonly StartupSettingsService _startupSettings;
+    private readonly SecuritySettingsService _securitySettings;
+    private readonly SharedNotesConfigService _sharedNotesConfig;
+    private readonly AiChatSettingsService _aiChatSettings;
+    private readonly TaskWidgetWindowManager _widgetManager;
+
+    /// <summary>A picture chosen since the last save; null keeps the stored one.</summary>
+    private string? _pickedPicturePath;
+
+    [ObservableProperty] private string _profileName;
+    [ObservableProperty] private string _profileEmail;
+    [ObservableProperty] private string? _profilePicturePath;
+    [ObservableProperty] private string? _profileMessage;
+
+    [ObservableProperty] private bool _appAutoStart;
+    [ObservableProperty] private bool _widgetAutoStart;
+
+    [ObservableProperty] private bool _pinLockEnabled;
+    [ObservableProperty] private int _idleLockMinutes;
+
+    [ObservableProperty] private bool _dataSyncEnabled;
+    [ObservableProperty] private string _roomCode;
+    [ObservableProperty] private string _ownRoomCode;
+    [ObservableProperty] private TaskSharingMode _sharingMode;
+
+    [ObservableProperty] private string _aiModel;
+    [ObservableProperty] private bool _aiRequireConfirmation;
+
+    /// <summary>Raised after the profile was saved, with the saved values in the Profile* properties.</summary>
+    public event Action? ProfileSaved;
+
+    public List<int> IdleLockMinuteOptions { get; } = new() { 1, 2, 5, 10, 15, 30, 60 };
+    public List<TaskSharingMode> SharingModeOptions { get; } = Enum.GetValues<TaskSharingMode>().ToList();
+
+    public SettingsViewModel(
+        UserSession session,
+        AuthService authService,
+        StartupRegistryService startupRegistry,
+        StartupSettingsService startupSettings,
+        SecuritySettingsService securitySettings,
+        SharedNotesConfigService sharedNotesConfig,
+        AiChatSettingsService aiChatSettings,
+        TaskWidgetWindowManager widgetManager)
+    {
+        _session = session;
+        _authService = authService;
+        _startupRegistry = startupRegistry;
+        _startupSettings = startupSettings;
+        _securitySettings = securitySettings;
+        _sharedNotesConfig = sharedNotesConfig;
+        _aiChatSettings = aiChatSettings;
+        _widgetManager = widgetManager;
+
+        // Backing fields are set directly, so loading saves nothing back.
+        var user = session.CurrentUser;
+        _profileName = user?.Name ?? string.Empty;
+        _profileEmail = user?.Email ?? string.Empty;
+        _profilePicturePath = user?.ProfilePicturePath;
+
+        // The Run key is what Windows reads, so it is the source of truth here.
+        _appAutoStart = startupRegistry.IsAppAutoStartOn;
+        _widgetAutoStart = startupRegistry.IsWidgetAutoStartOn;
+
+        var security = securitySettings.Load();
+        _pinLockEnabled = security.PinLockEnabled;
+        _idleLockMinutes = security.IdleLockMinutes;
+
+        var sharing = sharedNotesConfig.Load();
+        _dataSyncEnabled = sharing.DataSyncEnabled;
+        _roomCode = sharing.RoomCode;
+        _ownRoomCode = sharing.OwnRoomCode;
+        _sharingMode = sharing.SharingMode;
+
+        var ai = aiChatSettings.Load();
+        _aiModel = ai.Model;
+        _aiRequireConfirmation = ai.RequireConfirmation;
+    }
+
+    [RelayCommand]
+    private void PickProfilePicture()
+    {
+        var dialog = new OpenFileDialog
+        {
+            Title = "اختر صورة الملف الشخصي",
+            Filter = "الصور|*.jpg;*.jpeg;*.png;*.bmp;*.webp",
+        };
+        if (dialog.ShowDialog() != true) return;
+        _pickedPicturePath = dialog.FileName;
+        ProfilePicturePath = dialog.FileName;
+    }
+
+    /// <summary>
+    /// A changed email is saved first; if the server or another account refuses it, nothing is
+    /// saved and the refusal is shown.
+    /// </summary>
+    [RelayCommand]
+    private async Task SaveProfileAsync()
+    {
+        var user = _session.CurrentUser;
+        if (user is null) return;
+        if (string.IsNullOrWhiteSpace(ProfileName))
+        {
+            ProfileMessage = "الاسم مطلوب";
+            return;
+        }
+
+        try
+        {
+            var email = ProfileEmail.Trim();
+            if (!string.Equals(email, user.Email, StringComparison.OrdinalIgnoreCase))
+            {
+                var result = await _authService.ChangeEmailAsync(user, email);
+                if (!result.Success)
+                {
+                    ProfileMessage = result.ErrorMessage;
+                    return;
+                }
+            }
+
+            await _authService.UpdateProfileAsync(user, ProfileName, _pickedPicturePath);
+        }
+        catch (Exception ex)
+        {
+            ProfileMessage = "تعذّر حفظ الملف الشخصي: " + ex.Message;
+            return;
+        }
+
+        _pickedPicturePath = null;
+        ProfileName = user.Name;
+        ProfileEmail = user.Email;
+        ProfilePicturePath = user.ProfilePicturePath;
+        ProfileMessage = "تم الحفظ";
+        ProfileSaved?.Invoke();
+        _session.NotifyProfileUpdated();
+    }
+
+    partial void OnAppAutoStartChanged(bool value)
+    {
+        _startupRegistry.SetAppAutoStart(value);
+        SaveStartupSettings();
+    }
+
+    partial void OnWidgetAutoStartChanged(bool value)
+    {
+        _startupRegistry.SetWidgetAutoStart(value);
+        SaveStartupSettings();
+    }
+
+    private void SaveStartupSettings() =>
+        _startupSettings.Save(new StartupSettings { AppAutoStart = AppAutoStart, WidgetAutoStart = WidgetAutoStart });
+
+    /// <summary>The PIN is stored only after the dialog closed with a valid, confirmed PIN.</summary>
+    [RelayCommand]
+    private async Task SetPinAsync()
+    {
+        var dialog = new SetPinDialog();
+        var result = await DialogHost.Show(dialog, "RootDialog");
+        if (result is not true || string.IsNullOrEmpty(dialog.Pin)) return;
+        _securitySettings.SetPin(dialog.Pin);
+        PinLockEnabled = true;
+    }
+
+    [RelayCommand]
+    private void DisablePin()
+    {
+        _securitySettings.DisablePin();
+        PinLockEnabled = false;
+    }
+
+    partial void OnIdleLockMinutesChanged(int value)
+    {
+        var settings = _securitySettings.Load();
+        settings.IdleLockMinutes = value;
+        _securitySettings.Save(settings);
+    }
+
+    partial void OnDataSyncEnabledChanged(bool value) => SaveSharing();
+    partial void OnRoomCodeChanged(string value) => SaveSharing();
+    partial void OnOwnRoomCodeChanged(string value) => SaveSharing();
+    partial void OnSharingModeChanged(TaskSharingMode value) => SaveSharing();
+
+    private void SaveSharing()
+    {
+        // Loaded again so fields written elsewhere since the page opened are kept.
+        var config = _sharedNotesConfig.Load();
+        config.DataSyncEnabled = DataSyncEnabled;
+        config.RoomCode = (RoomCode ?? string.Empty).Trim();
+        config.OwnRoomCode = (OwnRoomCode ?? string.Empty).Trim();
+        config.SharingMode = SharingMode;
+        _sharedNotesConfig.Save(config);
+    }
+
+    partial void OnAiModelChanged(string value) => SaveAiSettings();
+    partial void OnAiRequireConfirmationChanged(bool value) => SaveAiSettings();
+
+    private void SaveAiSettings()
+    {
+        // A blank model is not saved; the loader's default applies instead.
+        if (string.IsNullOrWhiteSpace(AiModel)) return;
+        _aiChatSettings.Save(new AiChatSettings { Model = AiModel.Trim(), RequireConfirmation = AiRequireConfirmation });
+    }
+
+    /// <summary>AddNew saves the new widget and opens its window.</summary>
+    [RelayCommand]
+    private void AddWidget() => _widgetManager.AddNew();
+}
