@@ -1,12 +1,217 @@
+using System.Text.Json;
 using System.Windows;
 using Microsoft.Extensions.DependencyInjection;
+using TaskManager.Data;
+using TaskManager.Models;
 using TaskManager.Services;
+using TaskManager.ViewModels;
+using TaskManager.Views;
 
 namespace TaskManager;
 
+/// <summary>
+/// The start: a task marker handed to a running instance, the services, the database, sign-in,
+/// the subscription check, the background work and the main window (or the widgets alone).
+/// </summary>
 public partial class App : Application
 {
     private ServiceProvider? _services;
+
+    protected override async void OnStartup(StartupEventArgs e)
+    {
+        base.OnStartup(e);
+
+        // A .tmge marker opens its task; a running instance takes it over and this one ends.
+        int? taskToOpen = null;
+        var marker = e.Args.FirstOrDefault(a => a.EndsWith(TaskService.TaskFileExtension, StringComparison.OrdinalIgnoreCase));
+        if (marker != null && File.Exists(marker))
+        {
+            try { taskToOpen = JsonDocument.Parse(File.ReadAllText(marker)).RootElement.GetProperty("TaskId").GetInt32(); }
+            catch (Exception ex) when (ex is JsonException or KeyNotFoundException or InvalidOperationException or IOException) { }
+            if (taskToOpen is int id && TaskOpenPipe.TryHandOffToRunningInstance(id))
+            {
+                Shutdown();
+                return;
+            }
+        }
+        var widgetsOnly = e.Args.Contains(StartupRegistryService.WidgetArg);
+
+        _services = ConfigureServices();
+        InitializeDatabase();
+        UpdateService.CleanupOldDownloads();
+
+        var session = _services.GetRequiredService<UserSession>();
+        // From the root provider: its context keeps tracking the signed-in user, so the profile
+        // edits of SettingsViewModel (whose AuthService comes from the same root) are saved.
+        var auth = _services.GetRequiredService<AuthService>();
+        var saved = _services.GetRequiredService<SavedLoginService>().Load();
+        var user = saved.AutoLoginUserId is int userId ? auth.GetUserById(userId) : null;
+        user ??= new SignInWindow(auth, _services.GetRequiredService<SavedLoginService>()).SignIn();
+        if (user == null)
+        {
+            Shutdown();
+            return;
+        }
+        session.SignIn(user);
+
+        var subscription = _services.GetRequiredService<SubscriptionViewModel>();
+        await subscription.RefreshSilentlyAsync();
+        StartBackgroundWork();
+
+        var security = _services.GetRequiredService<SecuritySettingsService>().Load();
+        // The widgets start alone only past every gate; otherwise the main window asks for them.
+        if (widgetsOnly && !subscription.IsLocked && !security.PinLockEnabled)
+        {
+            ShutdownMode = ShutdownMode.OnLastWindowClose;
+            _services.GetRequiredService<TaskWidgetWindowManager>().RestoreAll();
+            return;
+        }
+
+        var shell = _services.GetRequiredService<MainViewModel>();
+        var window = new MainWindow(shell, _services.GetRequiredService<GlobalHotkeyService>(),
+            _services.GetRequiredService<IdleMonitorService>(), _services.GetRequiredService<SecuritySettingsService>());
+        MainWindow = window;
+        ShutdownMode = ShutdownMode.OnMainWindowClose;
+        window.Show();
+        await shell.LoadAsync();
+        _services.GetRequiredService<TaskWidgetWindowManager>().RestoreAll();
+        if (taskToOpen is int taskId) window.OpenTask(taskId);
+        TaskOpenPipe.StartListening(id => Dispatcher.Invoke(() => window.OpenTask(id)));
+
+        var update = await _services.GetRequiredService<UpdateService>().CheckAsync(TimeSpan.FromSeconds(10));
+        if (update != null) await InstallUpdateAsync(update);
+    }
+
+    private static ServiceProvider ConfigureServices()
+    {
+        var services = new ServiceCollection();
+        // One context per scope: per timer tick, per sync pass, per window action.
+        services.AddScoped<AppDbContext>();
+        services.AddScoped<TaskService>();
+        services.AddScoped<StickyNoteService>();
+        services.AddScoped<FolderService>();
+        services.AddScoped<TrashService>();
+        services.AddScoped<AlarmService>();
+        services.AddScoped<AiConversationService>();
+        services.AddScoped<AuthService>();
+        services.AddScoped<ProjectService>();
+        services.AddScoped<FolderFileService>();
+        services.AddScoped<AppointmentService>();
+        services.AddScoped<TimeTrackingService>();
+
+        services.AddSingleton<UserSession>();
+        services.AddSingleton<DataSyncClient>();
+        services.AddSingleton<DataSyncEngine>();
+        services.AddSingleton<ServerAuthClient>();
+        services.AddSingleton<GroupSyncService>();
+        services.AddSingleton<RoomSyncService>();
+        services.AddSingleton<RoomMembershipService>();
+        services.AddSingleton<ActivityLogService>();
+        services.AddSingleton<LicenseCache>();
+        services.AddSingleton<SubscriptionService>();
+        services.AddSingleton<UpdateService>();
+        services.AddSingleton<ReminderService>();
+        services.AddSingleton<AppointmentReminderService>();
+        services.AddSingleton<AlarmReminderService>();
+        services.AddSingleton<AlarmSoundPlayer>();
+        services.AddSingleton<StickyNoteWindowManager>();
+        services.AddSingleton<TaskWidgetWindowManager>();
+        services.AddSingleton<TaskWidgetSettingsService>();
+        services.AddSingleton<GlobalHotkeyService>();
+        services.AddSingleton<IdleMonitorService>();
+        services.AddSingleton<SecuritySettingsService>();
+        services.AddSingleton<StartupSettingsService>();
+        services.AddSingleton<StartupRegistryService>();
+        services.AddSingleton<SavedLoginService>();
+        services.AddSingleton<AiChatSettingsService>();
+        services.AddSingleton<SharedNotesConfigService>();
+        services.AddSingleton<KanbanSettingsService>();
+
+        // The view models live as long as the window; Home and SmartPeriods share TasksViewModel.
+        services.AddSingleton<TasksViewModel>();
+        services.AddSingleton<HomeViewModel>();
+        services.AddSingleton<SmartPeriodsViewModel>();
+        services.AddSingleton<ProjectsViewModel>();
+        services.AddSingleton<SubscriptionViewModel>();
+        services.AddSingleton<ProfileViewModel>();
+        services.AddSingleton<SettingsViewModel>();
+        services.AddSingleton<AppointmentsViewModel>();
+        services.AddSingleton<TimelineViewModel>();
+        services.AddSingleton<AboutViewModel>();
+        services.AddSingleton<MainViewModel>();
+        return services.BuildServiceProvider();
+    }
+
+    /// <summary>Creates a new database from the model, then brings an older one up to date.</summary>
+    private void InitializeDatabase()
+    {
+        using var scope = _services!.CreateScope();
+        var db = scope.ServiceProvider.GetRequiredService<AppDbContext>();
+        db.Database.EnsureCreated();
+        db.ApplyManualSchemaPatches();
+    }
+
+    /// <summary>The timers run on this (UI) thread; the sync engine starts itself when built.</summary>
+    private void StartBackgroundWork()
+    {
+        _services!.GetRequiredService<DataSyncEngine>();
+        var sound = _services.GetRequiredService<AlarmSoundPlayer>();
+
+        var reminders = _services.GetRequiredService<ReminderService>();
+        reminders.ReminderDue += n =>
+        {
+            AlarmSoundPlayer.Resolve(n.Sound).Play();
+            ShowReminder(string.IsNullOrWhiteSpace(n.Description) ? n.Title : $"{n.Title}\n\n{n.Description}",
+                () => reminders.SnoozeAsync(n.TaskId, 10));
+        };
+        reminders.Start();
+
+        var appointments = _services.GetRequiredService<AppointmentReminderService>();
+        appointments.ReminderDue += n =>
+        {
+            AlarmSoundPlayer.Resolve(n.Sound).Play();
+            ShowReminder(n.Message, null);
+        };
+        appointments.Start();
+
+        var alarms = _services.GetRequiredService<AlarmReminderService>();
+        alarms.ReminderDue += n =>
+        {
+            sound.StartLooping(n.Sound);
+            ShowReminder(n.Title, () => alarms.SnoozeAsync(n.AlarmId, 10), sound.Stop);
+        };
+        alarms.Start();
+
+        _services.GetRequiredService<RoomMembershipService>().Start();
+    }
+
+    /// <summary>
+    /// A plain reminder box, shown after the service has marked the reminder fired, so that Yes
+    /// (snooze ten minutes) arms it again.
+    /// </summary>
+    private void ShowReminder(string text, Func<Task>? snooze, Action? closed = null) =>
+        Dispatcher.BeginInvoke(() =>
+        {
+            var answer = MessageBox.Show(snooze == null ? text : text + "\n\nتأجيل التذكير 10 دقائق؟", "تذكير",
+                snooze == null ? MessageBoxButton.OK : MessageBoxButton.YesNo, MessageBoxImage.Information);
+            closed?.Invoke();
+            if (answer == MessageBoxResult.Yes) _ = snooze!();
+        });
+
+    protected override void OnExit(ExitEventArgs e)
+    {
+        if (_services != null)
+        {
+            _services.GetRequiredService<StickyNoteWindowManager>().CloseAll();
+            _services.GetRequiredService<TaskWidgetWindowManager>().CloseAll();
+            _services.GetRequiredService<ReminderService>().Stop();
+            _services.GetRequiredService<AppointmentReminderService>().Stop();
+            _services.GetRequiredService<AlarmReminderService>().Stop();
+            // Disposes the hotkey and idle monitors with the other singletons.
+            _services.Dispose();
+        }
+        base.OnExit(e);
+    }
 
     /// <summary>
     /// Downloads the installer, checks its size and hash, starts it and closes the app. False when

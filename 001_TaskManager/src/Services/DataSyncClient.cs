@@ -18,7 +18,8 @@ namespace TaskManager.Services;
 /// </summary>
 public class DataSyncClient
 {
-    private const string BaseUrl = "https://sync.example/api/taskmanager-app/data";
+    private const string DefaultBaseUrl = "https://sync.example/api/taskmanager-app/data";
+    private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
 
     private readonly HttpClient _http = new() { Timeout = TimeSpan.FromSeconds(60) };
 

@@ -10,7 +10,8 @@ public class GroupSyncService
     /// <summary>
     /// Every route below is appended to this base, so paths start with a slash.
     /// </summary>
-    private const string BaseUrl = "https://sync.example/api/taskmanager-app/sync";
+    private const string DefaultBaseUrl = "https://sync.example/api/taskmanager-app/sync";
+    private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
     private readonly HttpClient _http = new();
     private readonly UserSession _session;
 

@@ -15,7 +15,8 @@ namespace TaskManager.Services;
 /// </summary>
 public class RoomSyncService
 {
-    private const string BaseUrl = "https://rooms-host.example/api/taskmanager-app/sync/rooms";
+    private const string DefaultBaseUrl = "https://rooms-host.example/api/taskmanager-app/sync/rooms";
+    private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
 
     private readonly UserSession _session;
     /// <summary>

@@ -18,7 +18,9 @@ public class ServerAuthClient
 {
     public enum LoginOutcome { Success, InvalidPassword, Unverified, NotFound, NetworkError }
 
-    private const string BaseUrl = "https://sync.example/api/taskmanager-app/auth";
+    private const string DefaultBaseUrl = "https://sync.example/api/taskmanager-app/auth";
+
+    private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
 
     private readonly HttpClient _http = new() { Timeout = TimeSpan.FromSeconds(15) };
 

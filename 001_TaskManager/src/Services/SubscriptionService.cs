@@ -15,7 +15,8 @@ namespace TaskManager.Services;
 /// </summary>
 public class SubscriptionService
 {
-    private const string BaseUrl = "https://subscriptions.example/api/taskmanager-app";
+    private const string DefaultBaseUrl = "https://subscriptions.example/api/taskmanager-app";
+    private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
 
     private readonly LicenseCache _licenseCache;
     /// <summary>

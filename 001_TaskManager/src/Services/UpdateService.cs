@@ -27,7 +27,8 @@ namespace TaskManager.Services
 
     public class UpdateService
     {
-        private const string BaseUrl = "https://updates.example/api/taskmanager-app";
+        private const string DefaultBaseUrl = "https://updates.example/api/taskmanager-app";
+        private static string BaseUrl => ServerAddress.Resolve(DefaultBaseUrl);
 
         public static string CurrentVersion
         {

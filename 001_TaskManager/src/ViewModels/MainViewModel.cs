@@ -2,7 +2,12 @@ using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using CommunityToolkit.Mvvm.ComponentModel;
+using CommunityToolkit.Mvvm.Input;
+using MaterialDesignThemes.Wpf;
+using Microsoft.Extensions.DependencyInjection;
 using TaskManager.Models;
+using TaskManager.Services;
+using TaskManager.Views.Dialogs;
 
 namespace TaskManager.ViewModels;
 
@@ -65,4 +70,140 @@ public class KanbanColumnView
     public string ColorHex { get; init; } = "#94A3B8";
 
     public ObservableCollection<TaskItem> Tasks { get; init; } = new();
+}
+
+/// <summary>
+/// The shell: it owns the sticky-note list that the task views share, loads the pages after
+/// sign-in, opens the task detail page, and reloads when another part of the app changed data.
+/// </summary>
+public partial class MainViewModel : ObservableObject
+{
+    /// <summary>Tab order of MainWindow's TabControl.</summary>
+    public const int SubscriptionTab = 10, SettingsTab = 11;
+
+    private readonly IServiceProvider _services;
+    private readonly StickyNoteWindowManager _noteWindows;
+
+    public TasksViewModel TasksVm { get; }
+    public HomeViewModel HomeVm { get; }
+    public SmartPeriodsViewModel SmartPeriodsVm { get; }
+    public ProjectsViewModel ProjectsVm { get; }
+    public AppointmentsViewModel AppointmentsVm { get; }
+    public TimelineViewModel TimelineVm { get; }
+    public SubscriptionViewModel SubscriptionVm { get; }
+    public ProfileViewModel ProfileVm { get; }
+    public SettingsViewModel SettingsVm { get; }
+    public AboutViewModel AboutVm { get; }
+
+    public ObservableCollection<StickyNote> StickyNotes { get; } = new();
+
+    [ObservableProperty] private int _selectedTabIndex;
+
+    /// <summary>The open task detail page; null while the tabs show.</summary>
+    [ObservableProperty] private TaskDetailViewModel? _taskDetail;
+
+    public MainViewModel(IServiceProvider services, StickyNoteWindowManager noteWindows,
+        TasksViewModel tasksVm, HomeViewModel homeVm, SmartPeriodsViewModel smartPeriodsVm,
+        ProjectsViewModel projectsVm, AppointmentsViewModel appointmentsVm, TimelineViewModel timelineVm,
+        SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
+        AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
+        DataSyncEngine syncEngine)
+    {
+        _services = services;
+        _noteWindows = noteWindows;
+        TasksVm = tasksVm;
+        HomeVm = homeVm;
+        SmartPeriodsVm = smartPeriodsVm;
+        ProjectsVm = projectsVm;
+        AppointmentsVm = appointmentsVm;
+        TimelineVm = timelineVm;
+        SubscriptionVm = subscriptionVm;
+        ProfileVm = profileVm;
+        SettingsVm = settingsVm;
+        AboutVm = aboutVm;
+
+        TasksVm.TaskDetailRequested += OpenTaskDetail;
+        ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
+        _noteWindows.NoteDeleted += note => StickyNotes.Remove(StickyNotes.FirstOrDefault(n => n.Id == note.Id) ?? note);
+        // The renewal screen needs its plans as soon as the lock shows it.
+        SubscriptionVm.PropertyChanged += (_, e) =>
+        {
+            if (e.PropertyName == nameof(SubscriptionViewModel.IsLocked) && SubscriptionVm.IsLocked)
+                _ = SubscriptionVm.LoadAsync();
+        };
+        roomStatus.ActiveRoomChangedExternally += () => Dispatch(ReloadAsync);
+        widgets.DataChangedByWidget += () => Dispatch(ReloadAsync);
+        TrashService.Restored += _ => Dispatch(ReloadAsync);
+        // Notes pulled by a sync pass reach the list here; tasks and projects reload themselves.
+        syncEngine.SyncCompleted += () => Dispatch(LoadStickyNotesAsync);
+    }
+
+    /// <summary>Loads every page's data once the user is signed in.</summary>
+    public async Task LoadAsync()
+    {
+        await LoadStickyNotesAsync();
+        TasksVm.AttachStickyNotes(StickyNotes, _noteWindows, DeleteStickyNoteCommand, MoveStickyNoteCommand);
+        await TasksVm.LoadAsync();
+        await ProjectsVm.LoadAsync();
+        await AppointmentsVm.LoadAsync();
+        await TimelineVm.LoadAsync();
+    }
+
+    private async Task ReloadAsync()
+    {
+        await LoadStickyNotesAsync();
+        await TasksVm.ReloadTasksAsync();
+        await ProjectsVm.LoadAsync();
+        await TimelineVm.LoadAsync();
+    }
+
+    private async Task LoadStickyNotesAsync()
+    {
+        using var scope = _services.CreateScope();
+        var notes = await scope.ServiceProvider.GetRequiredService<StickyNoteService>().GetAllAsync();
+        StickyNotes.Clear();
+        foreach (var note in notes) StickyNotes.Add(note);
+    }
+
+    partial void OnSelectedTabIndexChanged(int value)
+    {
+        if (value == SubscriptionTab) _ = SubscriptionVm.LoadAsync();
+    }
+
+    private void OpenTaskDetail(TaskItem task)
+    {
+        var detail = ActivatorUtilities.CreateInstance<TaskDetailViewModel>(_services, task);
+        detail.BackRequested += () => TaskDetail = null;
+        TaskDetail = detail;
+        _ = detail.LoadEntriesAsync();
+    }
+
+    [RelayCommand]
+    private async Task DeleteStickyNoteAsync(StickyNote note)
+    {
+        var confirmed = await DialogHost.Show(new ConfirmDialog("هل تريد حذف الملاحظة \"" + note.Title + "\"؟"), "RootDialog");
+        if (confirmed is not true) return;
+        _noteWindows.CloseWindow(note.Id);
+        using var scope = _services.CreateScope();
+        await scope.ServiceProvider.GetRequiredService<StickyNoteService>().DeleteAsync(note.Id);
+        StickyNotes.Remove(note);
+    }
+
+    [RelayCommand]
+    private async Task MoveStickyNoteAsync(StickyNote note)
+    {
+        var picked = await DialogHost.Show(new ContainerPickerDialog("نقل الملاحظة", "اختر المجلد الذي تنتقل إليه الملاحظة", "نقل",
+            TasksVm.Folders, showRootOption: true, rootDisplay: "بلا مجلد", preselected: note.Folder), "RootDialog");
+        if (ReferenceEquals(picked, ContainerPickerDialog.RootContainer)) note.FolderId = null;
+        else if (picked is Folder folder) note.FolderId = folder.Id;
+        else return;
+        note.Folder = null;
+        using var scope = _services.CreateScope();
+        await scope.ServiceProvider.GetRequiredService<StickyNoteService>().UpdateAsync(note);
+        TasksVm.RefreshCombinedRows();
+    }
+
+    /// <summary>The events above fire on pool threads; the reloads touch bound lists.</summary>
+    private static void Dispatch(Func<Task> reload) =>
+        System.Windows.Application.Current?.Dispatcher.InvokeAsync(reload);
 }

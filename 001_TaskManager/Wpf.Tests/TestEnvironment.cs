@@ -1,0 +1,94 @@
+using System.Runtime.CompilerServices;
+using Microsoft.Extensions.DependencyInjection;
+using TaskManager.Data;
+using TaskManager.Models;
+using TaskManager.Services;
+
+// AppDbContext.DatabasePath and the settings folder are process-wide, so tests run one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
+namespace TaskManager.Wpf.Tests;
+
+/// <summary>
+/// Before any service reads its settings path, points the app's data folders at a temporary folder,
+/// so that no test touches the real ones.
+/// </summary>
+internal static class TestEnvironment
+{
+    public static readonly string Root = Path.Combine(Path.GetTempPath(), "taskmanager-tests-" + Guid.NewGuid().ToString("N"));
+
+    [ModuleInitializer]
+    internal static void Initialize()
+    {
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"));
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Path.Combine(Root, "data"));
+        AppDbContext.DatabasePath = Path.Combine(Root, "start.db");
+    }
+}
+
+/// <summary>
+/// The app's services on a database of their own, joined as App.ConfigureServices joins them, with a
+/// user signed in.
+/// </summary>
+internal sealed class AppHarness : IDisposable
+{
+    public ServiceProvider Services { get; }
+    public IServiceScope Scope { get; }
+    public UserSession Session => Services.GetRequiredService<UserSession>();
+    public User User { get; }
+
+    public AppHarness(string? userName = "سارة")
+    {
+        AppDbContext.DatabasePath = Path.Combine(TestEnvironment.Root, Guid.NewGuid().ToString("N") + ".db");
+        var services = new ServiceCollection();
+        services.AddScoped<AppDbContext>();
+        services.AddScoped<TaskService>();
+        services.AddScoped<StickyNoteService>();
+        services.AddScoped<FolderService>();
+        services.AddScoped<TrashService>();
+        services.AddScoped<AlarmService>();
+        services.AddScoped<AiConversationService>();
+        services.AddScoped<AuthService>();
+        services.AddScoped<ProjectService>();
+        services.AddScoped<FolderFileService>();
+        services.AddScoped<AppointmentService>();
+        services.AddScoped<TimeTrackingService>();
+        services.AddSingleton<UserSession>();
+        services.AddSingleton<DataSyncClient>();
+        services.AddSingleton<DataSyncEngine>();
+        services.AddSingleton<ServerAuthClient>();
+        services.AddSingleton<GroupSyncService>();
+        services.AddSingleton<RoomSyncService>();
+        services.AddSingleton<LicenseCache>();
+        services.AddSingleton<SubscriptionService>();
+        services.AddSingleton<UpdateService>();
+        Services = services.BuildServiceProvider();
+
+        using (var scope = Services.CreateScope())
+        {
+            var db = scope.ServiceProvider.GetRequiredService<AppDbContext>();
+            db.Database.EnsureCreated();
+            db.ApplyManualSchemaPatches();
+        }
+
+        Scope = Services.CreateScope();
+        User = new User { Name = userName ?? "", Email = Guid.NewGuid().ToString("N") + "@example.com" };
+        if (userName != null)
+        {
+            Get<AppDbContext>().Users.Add(User);
+            Get<AppDbContext>().SaveChanges();
+            Session.SignIn(User);
+        }
+    }
+
+    public T Get<T>() where T : notnull => Scope.ServiceProvider.GetRequiredService<T>();
+
+    /// <summary>A context of its own, to read what the services saved.</summary>
+    public AppDbContext FreshDb() => new();
+
+    public void Dispose()
+    {
+        Scope.Dispose();
+        Services.Dispose();
+    }
+}
