@@ -1,0 +1,14 @@
+using System.Windows.Controls;
+
+namespace TaskManager.Views.Pages;
+
+public partial class TimelineView : UserControl
+{
+    /// <summary>
+    /// Code-behind only loads the XAML layout; the main window sets the TimelineViewModel.
+    /// </summary>
+    public TimelineView()
+    {
+        InitializeComponent();
+    }
+}
