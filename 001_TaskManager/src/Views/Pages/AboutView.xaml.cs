@@ -1,0 +1,14 @@
+using System.Windows.Controls;
+
+namespace TaskManager.Views.Pages;
+
+public partial class AboutView : UserControl
+{
+    /// <summary>
+    /// Code-behind only loads the XAML layout; the main window sets the AboutViewModel.
+    /// </summary>
+    public AboutView()
+    {
+        InitializeComponent();
+    }
+}
