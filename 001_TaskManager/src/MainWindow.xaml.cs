@@ -6,8 +6,6 @@ namespace TaskManager;
 
 public partial class MainWindow : Window
 {
-    private const int TasksTab = 1;
-
     private readonly MainViewModel _shell;
     private readonly IdleMonitorService _idle;
     private readonly SecuritySettingsService _security;
@@ -24,7 +22,7 @@ public partial class MainWindow : Window
         hotkeys.QuickAddRequested += () =>
         {
             Activate();
-            shell.SelectedTabIndex = TasksTab;
+            shell.SelectedTabIndex = MainViewModel.TasksTab;
             shell.TasksVm.BeginQuickAddCommand.Execute(null);
         };
         // Picks up a PIN set or removed in the settings since the last arming.

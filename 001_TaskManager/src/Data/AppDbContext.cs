@@ -177,6 +177,12 @@ public class AppDbContext : DbContext
         modelBuilder.Entity<TimeEntry>().Ignore(e => e.Duration);
 
         modelBuilder.Entity<Folder>().Ignore(f => f.DisplayPath);
+
+        // AdoptStrayItemsIntoContainers inserts folders with raw SQL that names only the older
+        // columns, so the sync columns take the defaults their schema patches give them.
+        modelBuilder.Entity<Folder>().Property(f => f.SyncUid).IsRequired(false);
+        modelBuilder.Entity<Folder>().Property(f => f.SyncDirty).HasDefaultValue(false);
+        modelBuilder.Entity<Folder>().Property(f => f.SyncEverSynced).HasDefaultValue(false);
     }
 
     /// <summary>Applies idempotent schema patches for installs whose database predates a newer feature. A freshly

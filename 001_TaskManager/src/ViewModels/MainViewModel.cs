@@ -79,7 +79,7 @@ public class KanbanColumnView
 public partial class MainViewModel : ObservableObject
 {
     /// <summary>Tab order of MainWindow's TabControl.</summary>
-    public const int SubscriptionTab = 10, SettingsTab = 11;
+    public const int TasksTab = 1, SubscriptionTab = 10, SettingsTab = 11;
 
     private readonly IServiceProvider _services;
     private readonly StickyNoteWindowManager _noteWindows;
@@ -124,6 +124,11 @@ public partial class MainViewModel : ObservableObject
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
+        // Home's counts open the task list with their filter.
+        TasksVm.PropertyChanged += (_, e) =>
+        {
+            if (e.PropertyName == nameof(TasksViewModel.CurrentFilter)) SelectedTabIndex = TasksTab;
+        };
         _noteWindows.NoteDeleted += note => StickyNotes.Remove(StickyNotes.FirstOrDefault(n => n.Id == note.Id) ?? note);
         // The renewal screen needs its plans as soon as the lock shows it.
         SubscriptionVm.PropertyChanged += (_, e) =>
