@@ -28,8 +28,8 @@ internal static class TestEnvironment
 }
 
 /// <summary>
-/// The app's services on a database of their own, joined as App.ConfigureServices joins them, with a
-/// user signed in.
+/// The app's services on a database of their own, joined as App joins them (AddTaskManagerServices),
+/// with a user signed in.
 /// </summary>
 internal sealed class AppHarness : IDisposable
 {
@@ -41,29 +41,7 @@ internal sealed class AppHarness : IDisposable
     public AppHarness(string? userName = "سارة")
     {
         AppDbContext.DatabasePath = Path.Combine(TestEnvironment.Root, Guid.NewGuid().ToString("N") + ".db");
-        var services = new ServiceCollection();
-        services.AddScoped<AppDbContext>();
-        services.AddScoped<TaskService>();
-        services.AddScoped<StickyNoteService>();
-        services.AddScoped<FolderService>();
-        services.AddScoped<TrashService>();
-        services.AddScoped<AlarmService>();
-        services.AddScoped<AiConversationService>();
-        services.AddScoped<AuthService>();
-        services.AddScoped<ProjectService>();
-        services.AddScoped<FolderFileService>();
-        services.AddScoped<AppointmentService>();
-        services.AddScoped<TimeTrackingService>();
-        services.AddSingleton<UserSession>();
-        services.AddSingleton<DataSyncClient>();
-        services.AddSingleton<DataSyncEngine>();
-        services.AddSingleton<ServerAuthClient>();
-        services.AddSingleton<GroupSyncService>();
-        services.AddSingleton<RoomSyncService>();
-        services.AddSingleton<LicenseCache>();
-        services.AddSingleton<SubscriptionService>();
-        services.AddSingleton<UpdateService>();
-        Services = services.BuildServiceProvider();
+        Services = new ServiceCollection().AddTaskManagerServices().BuildServiceProvider();
 
         using (var scope = Services.CreateScope())
         {

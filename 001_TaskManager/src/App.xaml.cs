@@ -84,48 +84,17 @@ public partial class App : Application
 
     private static ServiceProvider ConfigureServices()
     {
-        var services = new ServiceCollection();
-        // One context per scope: per timer tick, per sync pass, per window action.
-        services.AddScoped<AppDbContext>();
-        services.AddScoped<TaskService>();
-        services.AddScoped<StickyNoteService>();
-        services.AddScoped<FolderService>();
-        services.AddScoped<TrashService>();
-        services.AddScoped<AlarmService>();
-        services.AddScoped<AiConversationService>();
-        services.AddScoped<AuthService>();
-        services.AddScoped<ProjectService>();
-        services.AddScoped<FolderFileService>();
-        services.AddScoped<AppointmentService>();
-        services.AddScoped<TimeTrackingService>();
-
-        services.AddSingleton<UserSession>();
-        services.AddSingleton<DataSyncClient>();
-        services.AddSingleton<DataSyncEngine>();
-        services.AddSingleton<ServerAuthClient>();
-        services.AddSingleton<GroupSyncService>();
-        services.AddSingleton<RoomSyncService>();
+        var services = new ServiceCollection().AddTaskManagerServices();
+        // The window-side services: timers on the UI thread, windows, sounds, hotkey, idle lock.
         services.AddSingleton<RoomMembershipService>();
-        services.AddSingleton<ActivityLogService>();
-        services.AddSingleton<LicenseCache>();
-        services.AddSingleton<SubscriptionService>();
-        services.AddSingleton<UpdateService>();
         services.AddSingleton<ReminderService>();
         services.AddSingleton<AppointmentReminderService>();
         services.AddSingleton<AlarmReminderService>();
         services.AddSingleton<AlarmSoundPlayer>();
         services.AddSingleton<StickyNoteWindowManager>();
         services.AddSingleton<TaskWidgetWindowManager>();
-        services.AddSingleton<TaskWidgetSettingsService>();
         services.AddSingleton<GlobalHotkeyService>();
         services.AddSingleton<IdleMonitorService>();
-        services.AddSingleton<SecuritySettingsService>();
-        services.AddSingleton<StartupSettingsService>();
-        services.AddSingleton<StartupRegistryService>();
-        services.AddSingleton<SavedLoginService>();
-        services.AddSingleton<AiChatSettingsService>();
-        services.AddSingleton<SharedNotesConfigService>();
-        services.AddSingleton<KanbanSettingsService>();
 
         // The view models live as long as the window; Home and SmartPeriods share TasksViewModel.
         services.AddSingleton<TasksViewModel>();
