@@ -1,6 +1,7 @@
 using System.Security.Cryptography;
 using System.Text.Json;
 using System.Text.Json.Nodes;
+using Microsoft.AspNetCore.Http.Features;
 
 namespace TaskServer;
 
@@ -154,6 +155,17 @@ public static class Json
             obj.Remove(key);
         }
         obj[name] = value;
+    }
+
+    /// <summary>
+    /// A path segment counted from the end (0 = last), decoded from the raw request target: route
+    /// values keep "%2F" encoded but decode "%25", so they can't tell an escaped "/" apart.
+    /// </summary>
+    public static string RawSegment(HttpRequest request, int fromEnd)
+    {
+        var target = request.HttpContext.Features.Get<IHttpRequestFeature>()?.RawTarget ?? request.Path.Value ?? "";
+        var segments = target.Split('?')[0].TrimEnd('/').Split('/');
+        return Uri.UnescapeDataString(segments[^(fromEnd + 1)]);
     }
 
     public static IResult Error(int status, string message) => Results.Json(new { message }, statusCode: status);
