@@ -84,6 +84,16 @@ internal sealed class AppHarness : IDisposable
 
     public T Get<T>() where T : notnull => Scope.ServiceProvider.GetRequiredService<T>();
 
+    /// <summary>A folder in the default container linked to a new directory under the test root.</summary>
+    public async Task<Folder> LinkedFolderAsync(string name = "أعمال")
+    {
+        var folder = await Get<FolderService>().AddAsync(name);
+        folder.LinkedPath = Directory.CreateDirectory(
+            Path.Combine(TestEnvironment.Root, "disk-" + Guid.NewGuid().ToString("N"), name)).FullName;
+        await Get<AppDbContext>().SaveChangesAsync();
+        return folder;
+    }
+
     /// <summary>A context of its own, to read what the services saved.</summary>
     public AppDbContext FreshDb() => new();
 

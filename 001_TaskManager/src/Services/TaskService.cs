@@ -372,7 +372,6 @@ public class TaskService
         _db.SubTasks.Add(subTask);
         task.SyncDirty = true;
         await _db.SaveChangesResilientlyAsync();
-        task.SubTasks.Add(subTask);
         _sync.RequestSync();
     }
 
