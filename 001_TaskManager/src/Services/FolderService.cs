@@ -156,6 +156,8 @@ public class FolderService
     public async Task<(Folder Leaf, List<Folder> Created)> EnsurePathAsync(
         IEnumerable<string> names, int? parentId, string? color)
     {
+        // As in AddAsync, no parent means the default container, where an earlier call left its first level.
+        parentId ??= await ContainerHelper.DefaultContainerIdAsync(_db, _session.RequireUserId());
         var all = await _db.Folders.Where(f => f.UserId == _session.RequireUserId()).ToListAsync();
         var created = new List<Folder>();
         Folder? current = null;
