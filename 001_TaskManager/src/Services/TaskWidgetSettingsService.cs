@@ -25,8 +25,9 @@ public class TaskWidgetSettingsService
         // implicit widget rather than a configured list.
         if (settings.Enabled && settings.Widgets.Count == 0)
         {
-            // The old single position is reused. Saving leaves a non-empty list, so this migration
-            // runs only once.
+            // The old single position is reused. Enabled is cleared, so this migration runs only
+            // once, and a widget the user removes later doesn't come back.
+            settings.Enabled = false;
             settings.Widgets.Add(new WidgetConfig { Left = settings.Left, Top = settings.Top });
             Save(settings);
         }
