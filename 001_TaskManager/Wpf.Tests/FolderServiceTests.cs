@@ -48,7 +48,8 @@ public class FolderServiceTests
         var moved = Path.Combine(parent.LinkedPath!, "جديد");
         Assert.False(Directory.Exists(Path.Combine(parent.LinkedPath!, "قديم")));
         using var check = h.FreshDb();
-        Assert.Equal(("جديد", "#22C55E", moved), (check.Folders.Find(folder.Id)!.Name, check.Folders.Find(folder.Id)!.Color, check.Folders.Find(folder.Id)!.LinkedPath));
+        var renamed = check.Folders.Find(folder.Id)!;
+        Assert.Equal(("جديد", "#22C55E", moved), (renamed.Name, renamed.Color, renamed.LinkedPath));
         Assert.Equal(Path.Combine(moved, "فرعي"), check.Folders.Find(child.Id)!.LinkedPath);
         Assert.Equal("نص", File.ReadAllText(check.FolderFiles.Single().LinkedPath!));
     }

@@ -156,7 +156,7 @@ public class FolderService
     public async Task<(Folder Leaf, List<Folder> Created)> EnsurePathAsync(
         IEnumerable<string> names, int? parentId, string? color)
     {
-        // As in AddAsync, no parent means the default container, where an earlier call left its first level.
+        // No parent means the default container, as in AddAsync; earlier calls made their levels there.
         parentId ??= await ContainerHelper.DefaultContainerIdAsync(_db, _session.RequireUserId());
         var all = await _db.Folders.Where(f => f.UserId == _session.RequireUserId()).ToListAsync();
         var created = new List<Folder>();
