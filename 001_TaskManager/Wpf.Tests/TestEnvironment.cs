@@ -17,6 +17,9 @@ internal static class TestEnvironment
 {
     public static readonly string Root = Path.Combine(Path.GetTempPath(), "taskmanager-tests-" + Guid.NewGuid().ToString("N"));
 
+    /// <summary>A loopback address nothing listens on: the server setting outside ServerFixture, so no test reaches the clients' constants.</summary>
+    public const string ClosedServer = "http://127.0.0.1:1";
+
     [ModuleInitializer]
     internal static void Initialize()
     {
@@ -24,6 +27,7 @@ internal static class TestEnvironment
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Directory.CreateDirectory(Path.Combine(Root, "config")).FullName);
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Directory.CreateDirectory(Path.Combine(Root, "data")).FullName);
         AppDbContext.DatabasePath = Path.Combine(Root, "start.db");
+        Environment.SetEnvironmentVariable(ServerAddress.Variable, ClosedServer);
     }
 }
 
