@@ -1,0 +1,71 @@
+using TaskManager.Models;
+using TaskManager.Services;
+using Xunit;
+
+namespace TaskManager.Wpf.Tests;
+
+/// <summary>
+/// DataSyncEngine passes for a user signed up on the stand-in; "another device" is a second sign-in
+/// of the same account with a DataSyncClient of its own. A pass pulls tasks last of the kinds
+/// tested here: that pull needs WPF (HasRenderableRichContent) and ends the pass on Linux, so pulls
+/// are tested on projects and folders.
+/// </summary>
+[Collection("Server")]
+public class DataSyncTests(ServerFixture server)
+{
+    [Fact]
+    public async Task APassPushesNewRowsAndCarriesADelete()
+    {
+        using var app = new AppHarness(userName: null);
+        var token = (await ServerFixture.SignUpAsync(app, "ندى")).ServerAccessToken;
+        var project = new Project { Name = "الموقع" };
+        await app.Get<ProjectService>().AddAsync(project);
+        var tasks = app.Get<TaskService>();
+        var kept = await tasks.AddAsync(new TaskItem { Title = "تصميم", ProjectId = project.Id, Priority = TaskPriority.High });
+        var deleted = await tasks.AddAsync(new TaskItem { Title = "مسودة" });
+        var engine = app.Get<DataSyncEngine>();
+
+        await engine.SyncNowAsync();
+
+        var client = new DataSyncClient();
+        var remote = await client.ListAsync<TaskSyncDto>("tasks", token);
+        Assert.Equal(2, remote.Count);
+        var pushed = remote.Single(t => t.Id == kept.SyncUid);
+        Assert.Equal(("تصميم", project.SyncUid, (int)TaskPriority.High), (pushed.Title, pushed.ProjectId, pushed.Priority));
+        Assert.Equal("الموقع", (await client.ListAsync<ProjectSyncDto>("projects", token)).Single(p => p.Id == project.SyncUid).Name);
+        using (var db = app.FreshDb())
+            Assert.All(db.Tasks, t => Assert.True(t.SyncEverSynced && !t.SyncDirty));
+
+        await tasks.DeleteAsync(deleted.Id);
+        await engine.SyncNowAsync();
+
+        Assert.Equal(kept.SyncUid, (await client.ListAsync<TaskSyncDto>("tasks", token)).Single().Id);
+        using (var db = app.FreshDb())
+            Assert.Empty(db.SyncDeleteOutbox);
+    }
+
+    [Fact]
+    public async Task APassPullsWhatAnotherDeviceChanged()
+    {
+        using var app = new AppHarness(userName: null);
+        var user = await ServerFixture.SignUpAsync(app, "ندى", "secret-123");
+        var project = new Project { Name = "قديم", Color = "#10B981" };
+        await app.Get<ProjectService>().AddAsync(project);
+        var engine = app.Get<DataSyncEngine>();
+        await engine.SyncNowAsync();
+
+        var (_, _, token) = await new ServerAuthClient().LoginAsync(user.Email, "secret-123");
+        var device = new DataSyncClient();
+        await device.UpdateAsync("projects", project.SyncUid, new ProjectSyncDto { Name = "جديد", Description = "من جهاز آخر" }, token);
+        var folderUid = Guid.NewGuid().ToString();
+        await device.InsertAsync("folders", new FolderSyncDto { Id = folderUid, Name = "وثائق", IsFavorite = true }, token);
+        await engine.SyncNowAsync();
+
+        using var db = app.FreshDb();
+        var pulled = db.Projects.Single();
+        Assert.Equal(("جديد", "من جهاز آخر", "#10B981"), (pulled.Name, pulled.Description, pulled.Color));
+        Assert.False(pulled.SyncDirty);
+        var folder = db.Folders.Single(f => f.SyncUid == folderUid);
+        Assert.Equal(("وثائق", true), (folder.Name, folder.IsFavorite));
+    }
+}
