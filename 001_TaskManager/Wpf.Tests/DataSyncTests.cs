@@ -11,7 +11,7 @@ namespace TaskManager.Wpf.Tests;
 /// are tested on projects and folders.
 /// </summary>
 [Collection("Server")]
-public class DataSyncTests(ServerFixture server)
+public class DataSyncTests
 {
     [Fact]
     public async Task APassPushesNewRowsAndCarriesADelete()
