@@ -6,9 +6,9 @@ namespace TaskManager.Wpf.Tests;
 
 /// <summary>
 /// DataSyncEngine passes for a user signed up on the stand-in; "another device" is a second sign-in
-/// of the same account with a DataSyncClient of its own. A pass pulls tasks last of the kinds
-/// tested here: that pull needs WPF (HasRenderableRichContent) and ends the pass on Linux, so pulls
-/// are tested on projects and folders.
+/// of the same account with a DataSyncClient of its own. Pulling a task already on the server
+/// calls HasRenderableRichContent, whose FlowDocument needs WPF: on Linux that ends the pass (after
+/// the pushes, deletes and the project and folder pulls), so pulls are tested on projects and folders.
 /// </summary>
 [Collection("Server")]
 public class DataSyncTests
