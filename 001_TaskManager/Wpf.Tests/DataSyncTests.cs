@@ -6,9 +6,7 @@ namespace TaskManager.Wpf.Tests;
 
 /// <summary>
 /// DataSyncEngine passes for a user signed up on the stand-in; "another device" is a second sign-in
-/// of the same account with a DataSyncClient of its own. Pulling a task already on the server
-/// calls HasRenderableRichContent, whose FlowDocument needs WPF: on Linux that ends the pass (after
-/// the pushes, deletes and the project and folder pulls), so pulls are tested on projects and folders.
+/// of the same account with a DataSyncClient of its own.
 /// </summary>
 [Collection("Server")]
 public class DataSyncTests
@@ -51,6 +49,7 @@ public class DataSyncTests
         var user = await ServerFixture.SignUpAsync(app, "ندى", "secret-123");
         var project = new Project { Name = "قديم", Color = "#10B981" };
         await app.Get<ProjectService>().AddAsync(project);
+        var task = await app.Get<TaskService>().AddAsync(new TaskItem { Title = "مسودة" });
         var engine = app.Get<DataSyncEngine>();
         await engine.SyncNowAsync();
 
@@ -59,6 +58,7 @@ public class DataSyncTests
         await device.UpdateAsync("projects", project.SyncUid, new ProjectSyncDto { Name = "جديد", Description = "من جهاز آخر" }, token);
         var folderUid = Guid.NewGuid().ToString();
         await device.InsertAsync("folders", new FolderSyncDto { Id = folderUid, Name = "وثائق", IsFavorite = true }, token);
+        await device.UpdateAsync("tasks", task.SyncUid, new TaskSyncDto { Title = "نهائي", Status = (int)TaskState.InProgress }, token);
         await engine.SyncNowAsync();
 
         using var db = app.FreshDb();
@@ -67,5 +67,7 @@ public class DataSyncTests
         Assert.False(pulled.SyncDirty);
         var folder = db.Folders.Single(f => f.SyncUid == folderUid);
         Assert.Equal(("وثائق", true), (folder.Name, folder.IsFavorite));
+        var pulledTask = db.Tasks.Single();
+        Assert.Equal(("نهائي", TaskState.InProgress), (pulledTask.Title, pulledTask.Status));
     }
 }

@@ -278,8 +278,12 @@ public partial class DataSyncEngine
         return await folders.Where(f => f.UserId == userId && f.SyncUid == parentUid)
             .Select(f => (int?)f.Id).FirstOrDefaultAsync();
     }
-    /// <summary>True when the stored rich content parses and has renderable content.</summary>
-    private static bool HasRenderableRichContent(string? xaml)
+    /// <summary>True when the stored rich content parses and has renderable content. Blank content has
+    /// none, and is answered without the parser, which needs WPF's document classes.</summary>
+    private static bool HasRenderableRichContent(string? xaml) =>
+        !string.IsNullOrWhiteSpace(xaml) && ParsedRichContentRenders(xaml);
+
+    private static bool ParsedRichContentRenders(string xaml)
     {
         var document = TaskContentPdfRenderer.ParseRichContent(xaml);
         return document != null && TaskContentPdfRenderer.HasRenderableContent(document);
