@@ -44,9 +44,9 @@ public partial class App : Application
         // From the root provider: its context keeps tracking the signed-in user, so the profile
         // edits of SettingsViewModel (whose AuthService comes from the same root) are saved.
         var auth = _services.GetRequiredService<AuthService>();
-        var saved = _services.GetRequiredService<SavedLoginService>().Load();
-        var user = saved.AutoLoginUserId is int userId ? auth.GetUserById(userId) : null;
-        user ??= new SignInWindow(auth, _services.GetRequiredService<SavedLoginService>()).SignIn();
+        var savedLogin = _services.GetRequiredService<SavedLoginService>();
+        var user = savedLogin.Load().AutoLoginUserId is int userId ? auth.GetUserById(userId) : null;
+        user ??= new SignInWindow(auth, savedLogin).SignIn();
         if (user == null)
         {
             Shutdown();

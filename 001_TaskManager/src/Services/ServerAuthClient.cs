@@ -31,28 +31,12 @@ public class ServerAuthClient
         [JsonPropertyName("exists")] public bool Exists { get; set; }
     }
 
-    public async Task<string?> RegisterVerifiedAsync(string email, string password, string name)
-    {
-        try
-        {
-            using var response = await _http.PostAsJsonAsync($"{BaseUrl}/register", new { email, password, name });
-            if (!response.IsSuccessStatusCode) return null;
-            return (await response.Content.ReadFromJsonAsync<TokenReply>())?.AccessToken;
-        }
-        catch { return null; }
-    }
+    public async Task<string?> RegisterVerifiedAsync(string email, string password, string name) =>
+        (await PostForReplyAsync("register", new { email, password, name }))?.AccessToken;
 
     /// <summary>Null when the server can't tell.</summary>
-    public async Task<bool?> CheckEmailExistsAsync(string email)
-    {
-        try
-        {
-            using var response = await _http.PostAsJsonAsync($"{BaseUrl}/check-email", new { email });
-            if (!response.IsSuccessStatusCode) return null;
-            return (await response.Content.ReadFromJsonAsync<TokenReply>())?.Exists;
-        }
-        catch { return null; }
-    }
+    public async Task<bool?> CheckEmailExistsAsync(string email) =>
+        (await PostForReplyAsync("check-email", new { email }))?.Exists;
 
     /// <summary>Asks the server to send a recovery code to the email.</summary>
     public async Task<bool> RequestRecoveryAsync(string email)
@@ -66,13 +50,17 @@ public class ServerAuthClient
     }
 
     /// <summary>The access token that a right code gives, else null.</summary>
-    public async Task<string?> VerifyRecoveryAsync(string email, string code)
+    public async Task<string?> VerifyRecoveryAsync(string email, string code) =>
+        (await PostForReplyAsync("recovery/verify", new { email, code }))?.AccessToken;
+
+    /// <summary>The server's answer to a successful POST; null for a refusal or no connection.</summary>
+    private async Task<TokenReply?> PostForReplyAsync(string path, object body)
     {
         try
         {
-            using var response = await _http.PostAsJsonAsync($"{BaseUrl}/recovery/verify", new { email, code });
+            using var response = await _http.PostAsJsonAsync($"{BaseUrl}/{path}", body);
             if (!response.IsSuccessStatusCode) return null;
-            return (await response.Content.ReadFromJsonAsync<TokenReply>())?.AccessToken;
+            return await response.Content.ReadFromJsonAsync<TokenReply>();
         }
         catch { return null; }
     }
