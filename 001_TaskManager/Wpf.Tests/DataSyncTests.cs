@@ -1,3 +1,4 @@
+using Microsoft.Extensions.DependencyInjection;
 using TaskManager.Models;
 using TaskManager.Services;
 using Xunit;
@@ -69,5 +70,39 @@ public class DataSyncTests
         Assert.Equal(("وثائق", true), (folder.Name, folder.IsFavorite));
         var pulledTask = db.Tasks.Single();
         Assert.Equal(("نهائي", TaskState.InProgress), (pulledTask.Title, pulledTask.Status));
+    }
+    [Fact]
+    public async Task AFolderDeletedWithItsNoteStaysDeletedAndARestoreSyncsItBack()
+    {
+        using var app = new AppHarness(userName: null);
+        var token = (await ServerFixture.SignUpAsync(app, "ندى")).ServerAccessToken;
+        var folder = await app.Get<FolderService>().AddAsync("وثائق");
+        var note = await app.Get<StickyNoteService>().AddAsync("#FDE68A", 0, 0, "ملاحظة", folder.Id);
+        var engine = app.Get<DataSyncEngine>();
+        var client = new DataSyncClient();
+        await engine.SyncNowAsync();
+        // Scopes of their own, as later screens: they read the note as the last pass left it.
+        async Task Do<T>(Func<T, Task> job) where T : notnull
+        {
+            using var scope = app.Services.CreateScope();
+            await job(scope.ServiceProvider.GetRequiredService<T>());
+        }
+        Task Restore() => Do<TrashService>(async t => Assert.Null(await t.RestoreAsync((await t.GetAllAsync()).Single().Id)));
+
+        await Do<FolderService>(f => f.DeleteAsync(folder.Id));
+        await engine.SyncNowAsync();
+        Assert.Empty(await client.ListAsync<StickyNoteSyncDto>("sticky-notes", token));
+        using (var db = app.FreshDb())
+            Assert.Empty(db.StickyNotes);
+
+        await Restore();
+        await engine.SyncNowAsync();
+        await Do<FolderService>(f => f.DeleteAsync(folder.Id));
+        await Restore();
+        await engine.SyncNowAsync();
+
+        Assert.Equal(note.SyncUid, (await client.ListAsync<StickyNoteSyncDto>("sticky-notes", token)).Single().Id);
+        using (var db = app.FreshDb())
+            Assert.Equal(folder.Id, db.StickyNotes.Single().FolderId);
     }
 }

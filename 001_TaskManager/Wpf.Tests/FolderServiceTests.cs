@@ -134,7 +134,7 @@ public class FolderServiceTests
         var folder = await service.AddAsync("للحذف");
         var child = await service.AddAsync("فرعي", folder.Id);
         var task = await h.Get<TaskService>().AddAsync(new TaskItem { Title = "مهمة", FolderId = child.Id });
-        await h.Get<StickyNoteService>().AddAsync("#FDE68A", 0, 0, folderId: folder.Id);
+        var note = await h.Get<StickyNoteService>().AddAsync("#FDE68A", 0, 0, folderId: folder.Id);
         h.Get<AppDbContext>().FolderFiles.Add(new FolderFile { UserId = h.User.Id, FolderId = child.Id, Name = "ملف" });
         var linked = await h.LinkedFolderAsync();
         await service.MoveAsync(linked.Id, folder.Id);
@@ -149,6 +149,6 @@ public class FolderServiceTests
         Assert.Empty(db.StickyNotes);
         Assert.NotNull(db.FolderFiles.Single().DeletedAt);
         Assert.Equal(("folder", "للحذف"), (db.TrashEntries.Single().Kind, db.TrashEntries.Single().Title));
-        Assert.Equal(new[] { folder.SyncUid, child.SyncUid, task.SyncUid }.Order(), db.SyncDeleteOutbox.Select(o => o.SyncUid).AsEnumerable().Order());
+        Assert.Equal(new[] { folder.SyncUid, child.SyncUid, task.SyncUid, note.SyncUid }.Order(), db.SyncDeleteOutbox.Select(o => o.SyncUid).AsEnumerable().Order());
     }
 }

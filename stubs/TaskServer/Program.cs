@@ -218,9 +218,9 @@ data.MapPut("/{resource}/{uid}", async (string resource, HttpRequest request) =>
     {
         if (Refuse(request, resource, out var user) is { } refusal) return refusal;
         if (row is null) return Json.Error(400, "a JSON object is required");
-        var rows = state.RowsOf(user.Id, resource);
-        if (!rows.ContainsKey(uid)) return Json.Error(404, $"{resource}/{uid} not found");
-        rows[uid] = Stamp(row, user.Id, resource, uid);
+        // An update stores the row even when it is gone: a row restored from the trash is sent
+        // again as an update, since it was synced before.
+        state.RowsOf(user.Id, resource)[uid] = Stamp(row, user.Id, resource, uid);
         return Results.Json(row.DeepClone());
     }
 });

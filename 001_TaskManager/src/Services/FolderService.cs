@@ -393,6 +393,8 @@ public class FolderService
             _trash.QueueSyncDelete("folder", f);
         foreach (var t in tasks)
             _trash.QueueSyncDelete("task", t);
+        foreach (var n in notes)
+            _trash.QueueSyncDelete("note", n);
 
         // Every file in this delete gets the same local timestamp.
         var now = DateTime.Now;

@@ -340,6 +340,7 @@ public class TrashService
             if (!await _db.StickyNotes.AnyAsync(n => n.Id == note.Id))
             {
                 await DropMissingReferencesAsync(note);
+                await ReviveSyncStateAsync("note", note);
                 _db.StickyNotes.Add(note);
             }
         }
