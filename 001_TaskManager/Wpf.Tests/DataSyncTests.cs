@@ -105,4 +105,33 @@ public class DataSyncTests
         using (var db = app.FreshDb())
             Assert.Equal(folder.Id, db.StickyNotes.Single().FolderId);
     }
+    [Fact]
+    public async Task SubTaskChangesOfASyncedTaskAndASubTaskRestoreReachTheServer()
+    {
+        using var app = new AppHarness(userName: null);
+        var token = (await ServerFixture.SignUpAsync(app, "ندى")).ServerAccessToken;
+        var tasks = app.Get<TaskService>();
+        var task = await tasks.AddAsync(new TaskItem { Title = "سفر", SubTasks = { new SubTask { Title = "تذاكر" } } });
+        var engine = app.Get<DataSyncEngine>();
+        var client = new DataSyncClient();
+        async Task<string> RemoteSubTasks()
+        {
+            await engine.SyncNowAsync();
+            var remote = (await client.ListAsync<TaskSyncDto>("tasks", token)).Single().SubTasks!;
+            return string.Join(",", remote.OrderBy(s => s.Title).Select(s => s.Title + (s.IsCompleted ? "+" : "")));
+        }
+        await engine.SyncNowAsync();
+
+        await tasks.AddSubTaskAsync(task.Id, "حقيبة");
+        Assert.Equal("تذاكر,حقيبة", await RemoteSubTasks());
+        var tickets = task.SubTasks.Single(s => s.Title == "تذاكر");
+        await tasks.SetSubTaskCompletedAsync(tickets.Id, true);
+        Assert.Equal("تذاكر+,حقيبة", await RemoteSubTasks());
+        await tasks.DeleteSubTaskAsync(tickets.Id);
+        Assert.Equal("حقيبة", await RemoteSubTasks());
+
+        var trash = app.Get<TrashService>();
+        Assert.Null(await trash.RestoreAsync((await trash.GetAllAsync()).Single().Id));
+        Assert.Equal("تذاكر+,حقيبة", await RemoteSubTasks());
+    }
 }

@@ -86,6 +86,14 @@ public class AppDbContext : DbContext
         }
     }
 
+    /// <summary>Flags a row for the next push. The flag is written even when this context still holds true
+    /// from before a sync pass cleared it through its own context.</summary>
+    public void MarkSyncDirty(ISyncable entity)
+    {
+        entity.SyncDirty = true;
+        Entry(entity).Property(nameof(ISyncable.SyncDirty)).IsModified = true;
+    }
+
     /// <summary>Marks new/modified syncable entities (tasks, projects, folders, sticky notes, time entries, paused sessions, folder files) as changed,
     /// unless only their sync flags were modified in this save.</summary>
     private void MarkChangedSyncablesDirty()

@@ -370,7 +370,7 @@ public class TaskService
         if (task == null) return;
         var subTask = new SubTask { Title = title, TaskItemId = taskId };
         _db.SubTasks.Add(subTask);
-        task.SyncDirty = true;
+        _db.MarkSyncDirty(task);
         await _db.SaveChangesResilientlyAsync();
         _sync.RequestSync();
     }
@@ -401,7 +401,7 @@ public class TaskService
     private async Task DirtyParentTaskAsync(int taskItemId)
     {
         var task = await _db.Tasks.FindAsync(taskItemId);
-        if (task != null) task.SyncDirty = true;
+        if (task != null) _db.MarkSyncDirty(task);
     }
 
     // ---- Reminders ---------------------------------------------------------

@@ -223,6 +223,9 @@ public class TrashService
             // العنصر المستعاد يُعاد رفعه وتُلغى إزالته السحابية المعلّقة.
             if (entity is ISyncable resynced)
                 await ReviveSyncStateAsync(entry.Kind, resynced);
+            // A sub-task travels inside its parent task, so the parent is sent again.
+            else if (entity is SubTask sub && await _db.Tasks.FindAsync(sub.TaskItemId) is { } parent)
+                _db.MarkSyncDirty(parent);
 
             // The entity is added only after its references are corrected and its pending sync
             // removals are queued. That way all of these are committed by the same save as the
