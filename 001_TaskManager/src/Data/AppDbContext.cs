@@ -108,9 +108,7 @@ public class AppDbContext : DbContext
             else if (entry.State == EntityState.Modified
                 && entry.Properties.Any(property => property.IsModified && property.Metadata.Name is not ("SyncDirty" or "SyncEverSynced")))
             {
-                entry.Entity.SyncDirty = true;
-                // Force the flag to be written even when it already held true, so the change tracker doesn't skip it.
-                entry.Property("SyncDirty").IsModified = true;
+                MarkSyncDirty(entry.Entity);
             }
         }
     }
