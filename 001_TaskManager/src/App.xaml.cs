@@ -41,8 +41,8 @@ public partial class App : Application
         UpdateService.CleanupOldDownloads();
 
         var session = _services.GetRequiredService<UserSession>();
-        // From the root provider: its context keeps tracking the signed-in user, so the profile
-        // edits of SettingsViewModel (whose AuthService comes from the same root) are saved.
+        // From the root provider, whose context the view models share; the task list clears it on
+        // every load, so the profile edits re-attach the signed-in user (AppDbContext.AttachEdited).
         var auth = _services.GetRequiredService<AuthService>();
         var savedLogin = _services.GetRequiredService<SavedLoginService>();
         var user = savedLogin.Load().AutoLoginUserId is int userId ? auth.GetUserById(userId) : null;

@@ -94,6 +94,18 @@ public class AppDbContext : DbContext
         Entry(entity).Property(nameof(ISyncable.SyncDirty)).IsModified = true;
     }
 
+    /// <summary>Brings an edited object that this context no longer tracks (a page cleared the tracker) into the next
+    /// save: a newer copy of its row that the context tracks takes its values; otherwise it is attached alone, without
+    /// the objects it refers to, with every column modified.</summary>
+    public void AttachEdited<T>(T entity) where T : class
+    {
+        var entry = Entry(entity);
+        if (entry.State != EntityState.Detached) return;
+        var key = entry.Metadata.FindPrimaryKey()!.Properties.Select(p => entry.Property(p.Name).CurrentValue);
+        if (Set<T>().Local.FindEntryUntyped(key) is { } tracked) tracked.CurrentValues.SetValues(entity);
+        else entry.State = EntityState.Modified;
+    }
+
     /// <summary>Marks new/modified syncable entities (tasks, projects, folders, sticky notes, time entries, paused sessions, folder files) as changed,
     /// unless only their sync flags were modified in this save.</summary>
     private void MarkChangedSyncablesDirty()

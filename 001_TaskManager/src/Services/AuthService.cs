@@ -226,6 +226,7 @@ public class AuthService
 
         user.Email = newEmail;
         user.IsEmailVerified = true;
+        _db.AttachEdited(user);
         await _db.SaveChangesResilientlyAsync();
         return AuthResult.Ok(user);
     }
@@ -236,6 +237,7 @@ public class AuthService
         user.Name = trimmedName;
         if (!string.IsNullOrWhiteSpace(sourcePicturePath) && File.Exists(sourcePicturePath))
             user.ProfilePicturePath = SaveAvatar(user.Id, sourcePicturePath, user.ProfilePicturePath);
+        _db.AttachEdited(user);
         await _db.SaveChangesResilientlyAsync();
 
         if (!string.IsNullOrEmpty(user.ServerAccessToken))

@@ -44,9 +44,8 @@ public class ProjectService
 
     public async Task UpdateAsync(Project project)
     {
-        if (_db.Entry(project).State == EntityState.Detached)
-            _db.Projects.Update(project);
         project.SyncDirty = true;
+        _db.AttachEdited(project);
         await _db.SaveChangesResilientlyAsync();
         _sync.RequestSync();
     }

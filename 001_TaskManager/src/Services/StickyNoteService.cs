@@ -37,8 +37,8 @@ public class StickyNoteService
     {
         note.UpdatedAt = DateTime.Now;
         note.SyncDirty = true;   // picked up on the next sync
-        // Update attaches a detached instance and marks every column modified.
-        _db.StickyNotes.Update(note);
+        // A detached instance is attached alone, with every column modified.
+        _db.AttachEdited(note);
         await _db.SaveChangesResilientlyAsync();
         _sync.RequestSync();
     }

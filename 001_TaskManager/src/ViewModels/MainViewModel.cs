@@ -157,7 +157,8 @@ public partial class MainViewModel : ObservableObject
     private async Task ReloadAsync()
     {
         await LoadStickyNotesAsync();
-        await TasksVm.ReloadTasksAsync();
+        // A full load: it clears the shared context, whose tasks another context has changed.
+        await TasksVm.LoadAsync();
         await ProjectsVm.LoadAsync();
         await TimelineVm.LoadAsync();
     }
