@@ -45,7 +45,12 @@ public partial class App : Application
         // every load, so the profile edits re-attach the signed-in user (AppDbContext.AttachEdited).
         var auth = _services.GetRequiredService<AuthService>();
         var savedLogin = _services.GetRequiredService<SavedLoginService>();
-        var user = savedLogin.Load().AutoLoginUserId is int userId ? auth.GetUserById(userId) : null;
+        // Auto-login signs in with the saved credentials as the sign-in window does (the server
+        // first, the local password offline); when that fails, the window shows.
+        var saved = savedLogin.Load();
+        var user = saved.AutoLoginUserId != null && !string.IsNullOrEmpty(saved.Email) && !string.IsNullOrEmpty(saved.Password)
+            ? (await auth.LoginAsync(saved.Email, saved.Password)).User
+            : null;
         user ??= new SignInWindow(auth, savedLogin).SignIn();
         if (user == null)
         {
@@ -63,7 +68,15 @@ public partial class App : Application
         if (widgetsOnly && !subscription.IsLocked && !security.PinLockEnabled)
         {
             ShutdownMode = ShutdownMode.OnLastWindowClose;
-            _services.GetRequiredService<TaskWidgetWindowManager>().RestoreAll();
+            var widgets = _services.GetRequiredService<TaskWidgetWindowManager>();
+            widgets.RestoreAll();
+            // With no widget configured no window shows, so the app ends here; a later subscription
+            // lock closes the widgets, and with the last of them the app.
+            if (!widgets.IsOpen) Shutdown();
+            subscription.PropertyChanged += (_, e) =>
+            {
+                if (e.PropertyName == nameof(SubscriptionViewModel.IsLocked) && subscription.IsLocked) widgets.CloseAll();
+            };
             return;
         }
 
@@ -74,7 +87,7 @@ public partial class App : Application
         ShutdownMode = ShutdownMode.OnMainWindowClose;
         window.Show();
         await shell.LoadAsync();
-        _services.GetRequiredService<TaskWidgetWindowManager>().RestoreAll();
+        shell.ApplyLocks();
         if (taskToOpen is int taskId) window.OpenTask(taskId);
         TaskOpenPipe.StartListening(id => Dispatcher.Invoke(() => window.OpenTask(id)));
 

@@ -25,11 +25,8 @@ public partial class MainWindow : Window
             shell.SelectedTabIndex = MainViewModel.TasksTab;
             shell.TasksVm.BeginQuickAddCommand.Execute(null);
         };
-        // Picks up a PIN set or removed in the settings since the last arming.
-        Activated += (_, _) =>
-        {
-            if (PinOverlay.Visibility != Visibility.Visible) ArmIdleLock();
-        };
+        // A PIN set or removed, or other idle minutes, arm the idle lock again at once.
+        shell.SettingsVm.SecurityChanged += ArmIdleLock;
 
         if (security.Load().PinLockEnabled) Lock();
     }
@@ -58,6 +55,7 @@ public partial class MainWindow : Window
         // Hidden, not just covered, so that no key reaches the controls beneath.
         Host.Visibility = Visibility.Hidden;
         PinBox.Focus();
+        _shell.SetPinLocked(true);
     }
 
     private void Unlock_Click(object sender, RoutedEventArgs e)
@@ -71,5 +69,6 @@ public partial class MainWindow : Window
         PinOverlay.Visibility = Visibility.Collapsed;
         Host.Visibility = Visibility.Visible;
         ArmIdleLock();
+        _shell.SetPinLocked(false);
     }
 }

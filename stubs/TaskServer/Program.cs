@@ -3,7 +3,8 @@
 // every route of the app's clients under one origin with plain behaviour, keeps everything in
 // memory (a restart forgets it all), and is meant for local runs and tests. Start it with
 //     dotnet run --project stubs/TaskServer -- --urls http://127.0.0.1:5080
-// Routes under /__test/ are for tests only; nothing else changes state behind the clients' backs.
+// Routes under /__test/ are for tests only, mapped only when it is started with --test-routes (as
+// the tests' ServerFixture does); nothing else changes state behind the clients' backs.
 using System.Globalization;
 using System.Security.Cryptography;
 using System.Text.Json.Nodes;
@@ -531,6 +532,12 @@ api.MapGet("/update/download/{id:int}", (int id) =>
 });
 
 // ---------------------------------------------------------------- test-only control routes
+
+if (!args.Contains("--test-routes"))
+{
+    app.Run();
+    return;
+}
 
 var test = app.MapGroup("/__test");
 

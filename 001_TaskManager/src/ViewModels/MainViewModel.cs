@@ -83,6 +83,8 @@ public partial class MainViewModel : ObservableObject
 
     private readonly IServiceProvider _services;
     private readonly StickyNoteWindowManager _noteWindows;
+    private readonly TaskWidgetWindowManager _widgets;
+    private bool _pinLocked;
 
     public TasksViewModel TasksVm { get; }
     public HomeViewModel HomeVm { get; }
@@ -111,6 +113,7 @@ public partial class MainViewModel : ObservableObject
     {
         _services = services;
         _noteWindows = noteWindows;
+        _widgets = widgets;
         TasksVm = tasksVm;
         HomeVm = homeVm;
         SmartPeriodsVm = smartPeriodsVm;
@@ -133,8 +136,9 @@ public partial class MainViewModel : ObservableObject
         // The renewal screen needs its plans as soon as the lock shows it.
         SubscriptionVm.PropertyChanged += (_, e) =>
         {
-            if (e.PropertyName == nameof(SubscriptionViewModel.IsLocked) && SubscriptionVm.IsLocked)
-                _ = SubscriptionVm.LoadAsync();
+            if (e.PropertyName != nameof(SubscriptionViewModel.IsLocked)) return;
+            ApplyLocks();
+            if (SubscriptionVm.IsLocked) _ = SubscriptionVm.LoadAsync();
         };
         roomStatus.ActiveRoomChangedExternally += () => Dispatch(ReloadAsync);
         widgets.DataChangedByWidget += () => Dispatch(ReloadAsync);
@@ -146,12 +150,35 @@ public partial class MainViewModel : ObservableObject
     /// <summary>Loads every page's data once the user is signed in.</summary>
     public async Task LoadAsync()
     {
+        // A lock found at sign-in came on before the handler above was added.
+        if (SubscriptionVm.IsLocked) _ = SubscriptionVm.LoadAsync();
         await LoadStickyNotesAsync();
         TasksVm.AttachStickyNotes(StickyNotes, _noteWindows, DeleteStickyNoteCommand, MoveStickyNoteCommand);
         await TasksVm.LoadAsync();
         await ProjectsVm.LoadAsync();
         await AppointmentsVm.LoadAsync();
         await TimelineVm.LoadAsync();
+    }
+
+    /// <summary>
+    /// The widgets show only while neither the subscription nor the PIN locks the app; a lock
+    /// closes them with the note windows.
+    /// </summary>
+    public void ApplyLocks()
+    {
+        if (SubscriptionVm.IsLocked || _pinLocked)
+        {
+            _widgets.CloseAll();
+            _noteWindows.CloseAll();
+        }
+        else _widgets.RestoreAll();
+    }
+
+    /// <summary>Set by MainWindow when its PIN lock shows and when the PIN is entered.</summary>
+    public void SetPinLocked(bool locked)
+    {
+        _pinLocked = locked;
+        ApplyLocks();
     }
 
     private async Task ReloadAsync()

@@ -49,6 +49,9 @@ public partial class SettingsViewModel : ObservableObject
     /// <summary>Raised after the profile was saved, with the saved values in the Profile* properties.</summary>
     public event Action? ProfileSaved;
 
+    /// <summary>Raised after the PIN or the idle minutes changed, so that the idle lock follows at once.</summary>
+    public event Action? SecurityChanged;
+
     public List<int> IdleLockMinuteOptions { get; } = new() { 1, 2, 5, 10, 15, 30, 60 };
     public List<TaskSharingMode> SharingModeOptions { get; } = Enum.GetValues<TaskSharingMode>().ToList();
 
@@ -178,6 +181,7 @@ public partial class SettingsViewModel : ObservableObject
         if (result is not true || string.IsNullOrEmpty(dialog.Pin)) return;
         _securitySettings.SetPin(dialog.Pin);
         PinLockEnabled = true;
+        SecurityChanged?.Invoke();
     }
 
     [RelayCommand]
@@ -185,6 +189,7 @@ public partial class SettingsViewModel : ObservableObject
     {
         _securitySettings.DisablePin();
         PinLockEnabled = false;
+        SecurityChanged?.Invoke();
     }
 
     partial void OnIdleLockMinutesChanged(int value)
@@ -192,6 +197,7 @@ public partial class SettingsViewModel : ObservableObject
         var settings = _securitySettings.Load();
         settings.IdleLockMinutes = value;
         _securitySettings.Save(settings);
+        SecurityChanged?.Invoke();
     }
 
     partial void OnDataSyncEnabledChanged(bool value) => SaveSharing();
