@@ -22,7 +22,6 @@ public partial class StickyNoteWindow : Window
         InitializeComponent();
         _note = note;
         _serviceProvider = serviceProvider;
-        DataContext = note;
 
         Left = note.Left;
         Top = note.Top;
@@ -46,6 +45,12 @@ public partial class StickyNoteWindow : Window
         BuildLinkColorSwatches();
         UpdateLinkButtonAppearance();
         LoadContent();
+        // The bound fields are filled last, once the timer, the pickers and the content are in place,
+        // and the change handlers that filling them raises save nothing.
+        _isLoadingAttributes = true;
+        DataContext = note;
+        _isLoadingAttributes = false;
+        _saveTimer.Stop();
 
         Closing += StickyNoteWindow_Closing;
         // The icon follows every state change, including double-clicks on the header and system

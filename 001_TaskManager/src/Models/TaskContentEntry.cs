@@ -1,6 +1,6 @@
 namespace TaskManager.Models;
 
-/// <summary>One message in a task's conversation; RemoteId is empty until the room has it.</summary>
+/// <summary>One message in a task's conversation; RemoteId names it in the room.</summary>
 public class TaskContentEntry
 {
     public int Id { get; set; }

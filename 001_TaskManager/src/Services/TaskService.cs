@@ -303,7 +303,9 @@ public class TaskService
 
     public async Task<TaskContentEntry> AddContentEntryAsync(int taskId, string authorName, string contentXaml)
     {
-        var entry = new TaskContentEntry { TaskId = taskId, AuthorName = authorName, ContentXaml = contentXaml };
+        // Its own id from the start, as other synced rows get theirs, so the room can store, edit
+        // and delete it.
+        var entry = new TaskContentEntry { TaskId = taskId, RemoteId = Guid.NewGuid().ToString(), AuthorName = authorName, ContentXaml = contentXaml };
         _db.TaskContentEntries.Add(entry);
         await _db.SaveChangesResilientlyAsync();
         // The entry is saved first so the combined rebuild's query includes it.

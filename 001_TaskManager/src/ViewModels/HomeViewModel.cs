@@ -42,11 +42,20 @@ public partial class HomeViewModel : ObservableObject
     private DateTime WeekStart { get; set; }
     private DateTime WeekEnd { get; set; }
 
-    [RelayCommand]
-    private void ApplyFilter(TaskFilter filter) => TasksVm.CurrentFilter = filter;
+    /// <summary>Raised when one of this page's filters asks for the task list.</summary>
+    public event Action? TasksRequested;
 
     [RelayCommand]
-    private void ViewOverdue() => TasksVm.CurrentFilter = TaskFilter.Overdue;
+    private void ApplyFilter(TaskFilter filter)
+    {
+        // "All" also clears the search and the project filter.
+        if (filter == TaskFilter.All) TasksVm.ShowAll();
+        else TasksVm.CurrentFilter = filter;
+        TasksRequested?.Invoke();
+    }
+
+    [RelayCommand]
+    private void ViewOverdue() => ApplyFilter(TaskFilter.Overdue);
 
     [RelayCommand]
     private async Task PostponeOverdueToTomorrowAsync()

@@ -128,10 +128,10 @@ public partial class MainViewModel : ObservableObject
         TasksVm.TaskDetailRequested += OpenTaskDetail;
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
-        TasksVm.PropertyChanged += (_, e) =>
-        {
-            if (e.PropertyName == nameof(TasksViewModel.CurrentFilter)) SelectedTabIndex = TasksTab;
-        };
+        HomeVm.TasksRequested += () => SelectedTabIndex = TasksTab;
+        // The projects' task counts and the timeline follow the task list, as Home and Smart
+        // Periods do.
+        TasksVm.DataChanged += ReloadTaskPages;
         _noteWindows.NoteDeleted += note => StickyNotes.Remove(StickyNotes.FirstOrDefault(n => n.Id == note.Id) ?? note);
         // The renewal screen needs its plans as soon as the lock shows it.
         SubscriptionVm.PropertyChanged += (_, e) =>
@@ -143,8 +143,9 @@ public partial class MainViewModel : ObservableObject
         roomStatus.ActiveRoomChangedExternally += () => Dispatch(ReloadAsync);
         widgets.DataChangedByWidget += () => Dispatch(ReloadAsync);
         TrashService.Restored += _ => Dispatch(ReloadAsync);
-        // Notes pulled by a sync pass reach the list here; tasks and projects reload themselves.
-        syncEngine.SyncCompleted += () => Dispatch(LoadStickyNotesAsync);
+        // Notes pulled by a sync pass reach the list and their open windows here; tasks and
+        // projects reload themselves.
+        syncEngine.SyncCompleted += () => Dispatch(LoadSyncedStickyNotesAsync);
     }
 
     /// <summary>Loads every page's data once the user is signed in.</summary>
@@ -155,9 +156,7 @@ public partial class MainViewModel : ObservableObject
         await LoadStickyNotesAsync();
         TasksVm.AttachStickyNotes(StickyNotes, _noteWindows, DeleteStickyNoteCommand, MoveStickyNoteCommand);
         await TasksVm.LoadAsync();
-        await ProjectsVm.LoadAsync();
         await AppointmentsVm.LoadAsync();
-        await TimelineVm.LoadAsync();
     }
 
     /// <summary>
@@ -186,8 +185,30 @@ public partial class MainViewModel : ObservableObject
         await LoadStickyNotesAsync();
         // A full load: it clears the shared context, whose tasks another context has changed.
         await TasksVm.LoadAsync();
-        await ProjectsVm.LoadAsync();
-        await TimelineVm.LoadAsync();
+    }
+
+    private bool _reloadingTaskPages, _taskPagesStale;
+
+    /// <summary>One reload at a time, so that two don't fill the project list together; a change
+    /// during a reload brings one more.</summary>
+    private async void ReloadTaskPages()
+    {
+        _taskPagesStale = true;
+        if (_reloadingTaskPages) return;
+        _reloadingTaskPages = true;
+        try
+        {
+            while (_taskPagesStale)
+            {
+                _taskPagesStale = false;
+                await ProjectsVm.LoadAsync();
+                await TimelineVm.LoadAsync();
+            }
+        }
+        finally
+        {
+            _reloadingTaskPages = false;
+        }
     }
 
     private async Task LoadStickyNotesAsync()
@@ -196,6 +217,17 @@ public partial class MainViewModel : ObservableObject
         var notes = await scope.ServiceProvider.GetRequiredService<StickyNoteService>().GetAllAsync();
         StickyNotes.Clear();
         foreach (var note in notes) StickyNotes.Add(note);
+    }
+
+    private async Task LoadSyncedStickyNotesAsync()
+    {
+        // What a note window shows of its note.
+        static object Shown(StickyNote n) =>
+            (n.Title, n.Content, n.ContentRichXaml, n.Color, n.DueDate, n.FolderId, n.ProjectId, n.LinkUrl, n.LinkLabel, n.LinkColor);
+        var before = StickyNotes.ToDictionary(n => n.Id, Shown);
+        await LoadStickyNotesAsync();
+        foreach (var note in StickyNotes.Where(n => before.TryGetValue(n.Id, out var shown) && !shown.Equals(Shown(n))))
+            _noteWindows.RefreshOpenNote(note);
     }
 
     partial void OnSelectedTabIndexChanged(int value)

@@ -200,19 +200,17 @@ public partial class SettingsViewModel : ObservableObject
         SecurityChanged?.Invoke();
     }
 
-    partial void OnDataSyncEnabledChanged(bool value) => SaveSharing();
-    partial void OnRoomCodeChanged(string value) => SaveSharing();
-    partial void OnOwnRoomCodeChanged(string value) => SaveSharing();
-    partial void OnSharingModeChanged(TaskSharingMode value) => SaveSharing();
+    partial void OnDataSyncEnabledChanged(bool value) => SaveSharing(c => c.DataSyncEnabled = value);
+    partial void OnRoomCodeChanged(string value) => SaveSharing(c => c.RoomCode = (value ?? string.Empty).Trim());
+    partial void OnOwnRoomCodeChanged(string value) => SaveSharing(c => c.OwnRoomCode = (value ?? string.Empty).Trim());
+    partial void OnSharingModeChanged(TaskSharingMode value) => SaveSharing(c => c.SharingMode = value);
 
-    private void SaveSharing()
+    private void SaveSharing(Action<SharedNotesConfig> change)
     {
-        // Loaded again so fields written elsewhere since the page opened are kept.
+        // Loaded again, and only the changed field written, so that what was written elsewhere
+        // since the page opened (the codes RoomMembershipService sets after a removal) is kept.
         var config = _sharedNotesConfig.Load();
-        config.DataSyncEnabled = DataSyncEnabled;
-        config.RoomCode = (RoomCode ?? string.Empty).Trim();
-        config.OwnRoomCode = (OwnRoomCode ?? string.Empty).Trim();
-        config.SharingMode = SharingMode;
+        change(config);
         _sharedNotesConfig.Save(config);
     }
 

@@ -1007,9 +1007,13 @@ public partial class TasksViewModel : ObservableObject
         {
             // Sticky note windows anywhere in the subtree are closed before the folder is deleted.
             var ids = SubtreeIds(folderId);
-            // Close the windows of sticky notes filed anywhere in the subtree first.
+            // Close the windows of sticky notes filed anywhere in the subtree first, and take the
+            // notes off the shell's list, since they go to the trash with the folder.
             foreach (var note in StickyNotes.Where(n => n.FolderId is { } fid && ids.Contains(fid)).ToList())
+            {
                 _stickyNoteWindowManager?.CloseWindow(note.Id);
+                StickyNotes.Remove(note);
+            }
             await _folderService.DeleteAsync(folderId, purgeLinkedFiles);
         }
         await ReloadFoldersAsync();
