@@ -194,6 +194,18 @@ public partial class MainViewModel : ObservableObject
         StickyNotes.Remove(note);
     }
 
+    /// <summary>The Notes page's "new note": what a note window's "+" does, in the folder open in the task list.</summary>
+    [RelayCommand]
+    private async Task AddStickyNoteAsync()
+    {
+        using var scope = _services.CreateScope();
+        var offset = _noteWindows.OpenWindowCount % 8 * 28;
+        var note = await scope.ServiceProvider.GetRequiredService<StickyNoteService>()
+            .AddAsync("#FDE68A", 120 + offset, 120 + offset, folderId: TasksVm.OpenedFolder?.Id);
+        StickyNotes.Add(note);
+        _noteWindows.OpenOrFocus(note);
+    }
+
     [RelayCommand]
     private async Task MoveStickyNoteAsync(StickyNote note)
     {
