@@ -94,6 +94,7 @@ public partial class MainViewModel : ObservableObject
     public ProfileViewModel ProfileVm { get; }
     public SettingsViewModel SettingsVm { get; }
     public AboutViewModel AboutVm { get; }
+    public TrashViewModel TrashVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -107,7 +108,8 @@ public partial class MainViewModel : ObservableObject
         ProjectsViewModel projectsVm, AppointmentsViewModel appointmentsVm, TimelineViewModel timelineVm,
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
-        DataSyncEngine syncEngine)
+        DataSyncEngine syncEngine,
+        TrashViewModel trashVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -121,8 +123,11 @@ public partial class MainViewModel : ObservableObject
         ProfileVm = profileVm;
         SettingsVm = settingsVm;
         AboutVm = aboutVm;
+        TrashVm = trashVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
+        // The list's deletes reach the trash's count.
+        TasksVm.DataChanged += () => _ = TrashVm.LoadAsync();
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         TasksVm.PropertyChanged += (_, e) =>
@@ -173,6 +178,8 @@ public partial class MainViewModel : ObservableObject
     partial void OnSelectedTabIndexChanged(int value)
     {
         if (value == SubscriptionTab) _ = SubscriptionVm.LoadAsync();
+        // Other pages delete to the trash too.
+        _ = TrashVm.LoadAsync();
     }
 
     private void OpenTaskDetail(TaskItem task)
