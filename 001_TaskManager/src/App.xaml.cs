@@ -108,6 +108,7 @@ public partial class App : Application
         services.AddSingleton<TimelineViewModel>();
         services.AddSingleton<AboutViewModel>();
         services.AddSingleton<TrashViewModel>();
+        services.AddSingleton<AlarmsViewModel>();
         services.AddSingleton<MainViewModel>();
         return services.BuildServiceProvider();
     }

@@ -95,6 +95,7 @@ public partial class MainViewModel : ObservableObject
     public SettingsViewModel SettingsVm { get; }
     public AboutViewModel AboutVm { get; }
     public TrashViewModel TrashVm { get; }
+    public AlarmsViewModel AlarmsVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -109,7 +110,7 @@ public partial class MainViewModel : ObservableObject
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
         DataSyncEngine syncEngine,
-        TrashViewModel trashVm)
+        TrashViewModel trashVm, AlarmsViewModel alarmsVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -124,6 +125,7 @@ public partial class MainViewModel : ObservableObject
         SettingsVm = settingsVm;
         AboutVm = aboutVm;
         TrashVm = trashVm;
+        AlarmsVm = alarmsVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
         // The list's deletes reach the trash's count.
@@ -178,8 +180,9 @@ public partial class MainViewModel : ObservableObject
     partial void OnSelectedTabIndexChanged(int value)
     {
         if (value == SubscriptionTab) _ = SubscriptionVm.LoadAsync();
-        // Other pages delete to the trash too.
+        // Other pages delete to the trash too, and the reminder poll moves the alarms it rings.
         _ = TrashVm.LoadAsync();
+        _ = AlarmsVm.LoadAsync();
     }
 
     private void OpenTaskDetail(TaskItem task)
