@@ -109,6 +109,7 @@ public partial class App : Application
         services.AddSingleton<AboutViewModel>();
         services.AddSingleton<TrashViewModel>();
         services.AddSingleton<AlarmsViewModel>();
+        services.AddSingleton<ReportsViewModel>();
         services.AddSingleton<MainViewModel>();
         return services.BuildServiceProvider();
     }

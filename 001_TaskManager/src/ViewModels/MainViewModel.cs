@@ -96,6 +96,7 @@ public partial class MainViewModel : ObservableObject
     public AboutViewModel AboutVm { get; }
     public TrashViewModel TrashVm { get; }
     public AlarmsViewModel AlarmsVm { get; }
+    public ReportsViewModel ReportsVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -110,7 +111,7 @@ public partial class MainViewModel : ObservableObject
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
         DataSyncEngine syncEngine,
-        TrashViewModel trashVm, AlarmsViewModel alarmsVm)
+        TrashViewModel trashVm, AlarmsViewModel alarmsVm, ReportsViewModel reportsVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -126,10 +127,11 @@ public partial class MainViewModel : ObservableObject
         AboutVm = aboutVm;
         TrashVm = trashVm;
         AlarmsVm = alarmsVm;
+        ReportsVm = reportsVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
-        // The list's deletes reach the trash's count.
-        TasksVm.DataChanged += () => _ = TrashVm.LoadAsync();
+        // A change in the task list refreshes the trash's count and the reports.
+        TasksVm.DataChanged += () => { _ = TrashVm.LoadAsync(); _ = ReportsVm.LoadAsync(); };
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         TasksVm.PropertyChanged += (_, e) =>
