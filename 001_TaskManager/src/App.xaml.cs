@@ -120,6 +120,9 @@ public partial class App : Application
         services.AddSingleton<AppointmentsViewModel>();
         services.AddSingleton<TimelineViewModel>();
         services.AddSingleton<AboutViewModel>();
+        services.AddSingleton<TrashViewModel>();
+        services.AddSingleton<AlarmsViewModel>();
+        services.AddSingleton<ReportsViewModel>();
         services.AddSingleton<MainViewModel>();
         return services.BuildServiceProvider();
     }

@@ -96,6 +96,9 @@ public partial class MainViewModel : ObservableObject
     public ProfileViewModel ProfileVm { get; }
     public SettingsViewModel SettingsVm { get; }
     public AboutViewModel AboutVm { get; }
+    public TrashViewModel TrashVm { get; }
+    public AlarmsViewModel AlarmsVm { get; }
+    public ReportsViewModel ReportsVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -109,7 +112,8 @@ public partial class MainViewModel : ObservableObject
         ProjectsViewModel projectsVm, AppointmentsViewModel appointmentsVm, TimelineViewModel timelineVm,
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
-        DataSyncEngine syncEngine)
+        DataSyncEngine syncEngine,
+        TrashViewModel trashVm, AlarmsViewModel alarmsVm, ReportsViewModel reportsVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -124,8 +128,13 @@ public partial class MainViewModel : ObservableObject
         ProfileVm = profileVm;
         SettingsVm = settingsVm;
         AboutVm = aboutVm;
+        TrashVm = trashVm;
+        AlarmsVm = alarmsVm;
+        ReportsVm = reportsVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
+        // A change in the task list refreshes the trash's count and the reports.
+        TasksVm.DataChanged += () => { _ = TrashVm.LoadAsync(); _ = ReportsVm.LoadAsync(); };
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         HomeVm.TasksRequested += () => SelectedTabIndex = TasksTab;
@@ -233,6 +242,9 @@ public partial class MainViewModel : ObservableObject
     partial void OnSelectedTabIndexChanged(int value)
     {
         if (value == SubscriptionTab) _ = SubscriptionVm.LoadAsync();
+        // Other pages delete to the trash too, and the reminder poll moves the alarms it rings.
+        _ = TrashVm.LoadAsync();
+        _ = AlarmsVm.LoadAsync();
     }
 
     private void OpenTaskDetail(TaskItem task)
@@ -252,6 +264,18 @@ public partial class MainViewModel : ObservableObject
         using var scope = _services.CreateScope();
         await scope.ServiceProvider.GetRequiredService<StickyNoteService>().DeleteAsync(note.Id);
         StickyNotes.Remove(note);
+    }
+
+    /// <summary>The Notes page's "new note": what a note window's "+" does, in the folder open in the task list.</summary>
+    [RelayCommand]
+    private async Task AddStickyNoteAsync()
+    {
+        using var scope = _services.CreateScope();
+        var offset = _noteWindows.OpenWindowCount % 8 * 28;
+        var note = await scope.ServiceProvider.GetRequiredService<StickyNoteService>()
+            .AddAsync("#FDE68A", 120 + offset, 120 + offset, folderId: TasksVm.OpenedFolder?.Id);
+        StickyNotes.Add(note);
+        _noteWindows.OpenOrFocus(note);
     }
 
     [RelayCommand]
