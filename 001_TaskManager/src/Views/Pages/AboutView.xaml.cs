@@ -1,14 +1,18 @@
 using System.Windows.Controls;
 
-namespace TaskManager.Views.Pages;
-
-public partial class AboutView : UserControl
+namespace TaskManager.Views.Pages
 {
     /// <summary>
-    /// Code-behind only loads the XAML layout; the main window sets the AboutViewModel.
+    /// Interaction logic for AboutView.xaml
     /// </summary>
-    public AboutView()
+    public partial class AboutView : UserControl
     {
-        InitializeComponent();
+        /// <summary>
+        /// Code-behind only loads the XAML layout; the main window sets the AboutViewModel.
+        /// </summary>
+        public AboutView()
+        {
+            InitializeComponent();
+        }
     }
 }

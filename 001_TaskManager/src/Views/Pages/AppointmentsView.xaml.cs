@@ -1,14 +1,18 @@
 using System.Windows.Controls;
 
-namespace TaskManager.Views.Pages;
-
-public partial class AppointmentsView : UserControl
+namespace TaskManager.Views.Pages
 {
     /// <summary>
-    /// Code-behind only loads the XAML layout; the main window sets the AppointmentsViewModel.
+    /// Interaction logic for AppointmentsView.xaml
     /// </summary>
-    public AppointmentsView()
+    public partial class AppointmentsView : UserControl
     {
-        InitializeComponent();
+        /// <summary>
+        /// Code-behind only loads the XAML layout; the main window sets the AppointmentsViewModel.
+        /// </summary>
+        public AppointmentsView()
+        {
+            InitializeComponent();
+        }
     }
 }

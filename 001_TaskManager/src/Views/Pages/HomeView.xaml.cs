@@ -1,14 +1,18 @@
 using System.Windows.Controls;
 
-namespace TaskManager.Views.Pages;
-
-public partial class HomeView : UserControl
+namespace TaskManager.Views.Pages
 {
     /// <summary>
-    /// Code-behind only loads the XAML layout; the main window sets the HomeViewModel.
+    /// Interaction logic for HomeView.xaml
     /// </summary>
-    public HomeView()
+    public partial class HomeView : UserControl
     {
-        InitializeComponent();
+        /// <summary>
+        /// Code-behind only loads the XAML layout; the main window sets the HomeViewModel.
+        /// </summary>
+        public HomeView()
+        {
+            InitializeComponent();
+        }
     }
 }

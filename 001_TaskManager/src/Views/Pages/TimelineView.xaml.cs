@@ -1,14 +1,18 @@
 using System.Windows.Controls;
 
-namespace TaskManager.Views.Pages;
-
-public partial class TimelineView : UserControl
+namespace TaskManager.Views.Pages
 {
     /// <summary>
-    /// Code-behind only loads the XAML layout; the main window sets the TimelineViewModel.
+    /// Interaction logic for TimelineView.xaml
     /// </summary>
-    public TimelineView()
+    public partial class TimelineView : UserControl
     {
-        InitializeComponent();
+        /// <summary>
+        /// Code-behind only loads the XAML layout; the main window sets the TimelineViewModel.
+        /// </summary>
+        public TimelineView()
+        {
+            InitializeComponent();
+        }
     }
 }
