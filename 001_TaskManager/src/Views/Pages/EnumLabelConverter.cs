@@ -5,8 +5,8 @@ using TaskManager.Models;
 namespace TaskManager.Views.Pages;
 
 /// <summary>
-/// Shows the enum values the pages list (status, filter, sort, view mode) by their Arabic names;
-/// any other value is shown as it is.
+/// Shows the enum values the pages list (status, filter, sort, view mode, sharing mode) by their
+/// Arabic names; any other value is shown as it is.
 /// </summary>
 public class EnumLabelConverter : IValueConverter
 {
@@ -38,6 +38,10 @@ public class EnumLabelConverter : IValueConverter
         [TaskViewMode.Calendar] = "تقويم",
         [TaskViewMode.Timeline] = "خط زمني",
         [TaskViewMode.Today] = "اليوم",
+
+        [TaskSharingMode.ReadOnly] = "للقراءة فقط",
+        [TaskSharingMode.RestrictedEdit] = "تعديل محدود",
+        [TaskSharingMode.EditableByAll] = "التعديل للجميع",
     };
 
     public object? Convert(object? value, Type targetType, object? parameter, CultureInfo culture)
