@@ -1,3 +1,4 @@
+// Stand-in server, written for this repository: its in-memory state and JSON helpers; see Program.cs.
 using System.Security.Cryptography;
 using System.Text.Json;
 using System.Text.Json.Nodes;
