@@ -48,8 +48,6 @@ public partial class AppointmentEditDialogViewModel : ObservableObject
         new(1440, "قبل يوم"),
     };
 
-    public int? ReminderMinutesBefore => SelectedReminder.Minutes;
-
     /// <summary>
     /// A new appointment starts at 9 ص on <paramref name="date"/> with a 15-minute reminder, the
     /// model's default.
@@ -101,9 +99,7 @@ public partial class AppointmentEditDialogViewModel : ObservableObject
         appointment.StartAt = (StartDate ?? appointment.StartAt).Date.AddHours(hour).AddMinutes(StartMinute);
         appointment.Notes = string.IsNullOrWhiteSpace(Notes) ? null : Notes.Trim();
         appointment.Color = Color;
-        appointment.ReminderMinutesBefore = ReminderMinutesBefore;
+        appointment.ReminderMinutesBefore = SelectedReminder.Minutes;
         appointment.ReminderSound = ReminderSound;
     }
-
-    partial void OnSelectedReminderChanged(ReminderOption value) => OnPropertyChanged(nameof(ReminderMinutesBefore));
 }
