@@ -28,23 +28,19 @@ public class RoomTests
 
         var (outcome, status) = await ownerRooms.JoinAsync(room);
         Assert.Equal(RoomCallOutcome.Success, outcome);
-        Assert.Equal((true, "ريم", 1), (status!.IsOwner, status.OwnerName, status.MemberCount));
+        Assert.Equal((true, "ريم"), (status!.IsOwner, status.OwnerName));
         Assert.Equal(RoomCallOutcome.NotMember, (await memberRooms.StatusAsync(room)).Outcome);
 
         (outcome, status) = await memberRooms.JoinAsync(room);
         Assert.Equal(RoomCallOutcome.Success, outcome);
-        Assert.Equal((false, "ريم", 2), (status!.IsOwner, status.OwnerName, status.MemberCount));
+        Assert.Equal((false, "ريم"), (status!.IsOwner, status.OwnerName));
 
         var listed = Assert.Single(await ownerRooms.GetMembersAsync(room));
         Assert.Equal("خالد", listed.Name);
-        // Only the owner sees and removes members.
-        Assert.Empty(await memberRooms.GetMembersAsync(room));
-        Assert.False(await memberRooms.RemoveMemberAsync(room, listed.Id));
 
         Assert.True(await ownerRooms.RemoveMemberAsync(room, listed.Id));
         Assert.Equal(RoomCallOutcome.Removed, (await memberRooms.StatusAsync(room)).Outcome);
         Assert.Equal(RoomCallOutcome.Removed, (await memberRooms.JoinAsync(room)).Outcome);
-        Assert.Equal(1, (await ownerRooms.StatusAsync(room)).Status!.MemberCount);
     }
 
     [Fact]

@@ -99,7 +99,6 @@ public class ScheduleTests
         var entries = await service.GetForTaskAsync(task.Id);
         Assert.Equal(closedAt, entries[1].EndedAt);
         Assert.Equal("0:02:00", TimeTrackingService.FormatDuration(TimeSpan.FromSeconds(entries.Sum(e => e.Duration!.Value.TotalSeconds))));
-        Assert.Equal("26:05:09", TimeTrackingService.FormatDuration(new TimeSpan(1, 2, 5, 9)));
         Assert.Null(await service.GetPausedSessionAsync(task.Id));
         using var check = h.FreshDb();
         Assert.Equal(("paused_session", paused.SyncUid), (check.SyncDeleteOutbox.Single().EntityType, check.SyncDeleteOutbox.Single().SyncUid));

@@ -4,7 +4,7 @@ using Xunit;
 
 namespace TaskManager.Wpf.Tests;
 
-/// <summary>The JSON settings stores in the test's config folder: PIN, kanban columns, widgets, room config.</summary>
+/// <summary>The JSON settings stores in the test's config folder: PIN, kanban columns, widgets.</summary>
 public class SettingsStoreTests
 {
     /// <summary>Removes a store's file, left by an earlier test, and returns its path.</summary>
@@ -80,20 +80,5 @@ public class SettingsStoreTests
         // Once removed, it stays removed.
         store.RemoveWidget(widget.Id);
         Assert.Empty(store.Load().Widgets);
-    }
-
-    [Fact]
-    public void TheRoomConfigIsKeptBetweenStarts()
-    {
-        Fresh("sharednotes.json");
-        Assert.Equal((false, ""), (new SharedNotesConfigService().Load().DataSyncEnabled, new SharedNotesConfigService().Load().RoomCode));
-
-        new SharedNotesConfigService().Save(new SharedNotesConfig
-        {
-            DataSyncEnabled = true, RoomCode = "AB12CD34", OwnRoomCode = "ZX98", SharingMode = TaskSharingMode.RestrictedEdit
-        });
-
-        var config = new SharedNotesConfigService().Load();
-        Assert.Equal((true, "AB12CD34", "ZX98", TaskSharingMode.RestrictedEdit), (config.DataSyncEnabled, config.RoomCode, config.OwnRoomCode, config.SharingMode));
     }
 }

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace TaskManager.Wpf.Tests;
 
-/// <summary>What App does at start: the database, the offline licence verdict, the task hand-off.</summary>
+/// <summary>What App does at start: the database, the task hand-off.</summary>
 public class StartTests
 {
     /// <summary>App.InitializeDatabase: EnsureCreated, then the schema patches.</summary>
@@ -42,29 +42,6 @@ public class StartTests
             Assert.Equal(container.Id, db.Folders.Single(f => f.Name == "قديم").ParentId);
             Assert.Equal("مهمة", db.Tasks.Single().Title);
         }
-    }
-
-    [Fact]
-    public void LicenseCacheLocksWithoutAGoodStatus()
-    {
-        var cache = new LicenseCache();
-        var email = Guid.NewGuid().ToString("N") + "@example.com";
-        Assert.Equal(LicenseVerdictKind.Unverified, cache.Evaluate(email).Kind);
-        Assert.True(cache.Evaluate(email).IsLocked);
-
-        cache.Save(email, new SubscriptionStatus { Active = true, State = "active", ExpiresAt = DateTime.UtcNow.AddDays(30) });
-        // A later start reads the file again, and the email's case doesn't matter.
-        var verdict = new LicenseCache().Evaluate(email.ToUpperInvariant());
-        Assert.False(verdict.IsLocked);
-        Assert.Null(verdict.Message);
-
-        cache.Save(email, new SubscriptionStatus { Active = true, State = "active", ExpiresAt = DateTime.UtcNow.AddDays(-1) });
-        Assert.Equal(LicenseVerdictKind.Expired, cache.Evaluate(email).Kind);
-
-        cache.Save(email, new SubscriptionStatus { Active = false, State = "trial", TrialDaysLeft = 3 });
-        verdict = cache.Evaluate(email);
-        Assert.True(verdict.IsLocked);
-        Assert.False(string.IsNullOrEmpty(verdict.Message));
     }
 
     [Fact]

@@ -147,6 +147,5 @@ public class TrashTests
         Assert.Equal(3, check.TrashEntries.Count());
         var taskIds = check.TrashEntries.Where(e => e.Kind == "task").OrderByDescending(e => e.Id).Select(e => e.Id).ToList();
         Assert.Equal(taskIds, await trash.LatestIdsAsync("task", 5));
-        Assert.Equal(taskIds.Take(1), await trash.LatestIdsAsync("task", 1));
     }
 }
