@@ -1,3 +1,5 @@
+using System.Net.Http.Json;
+using System.Text.Json.Nodes;
 using TaskManager.Services;
 using Xunit;
 
@@ -50,6 +52,22 @@ public class AuthServerTests(ServerFixture server)
         var login = await auth.LoginAsync(email, Password);
         Assert.False(login.Success);
         Assert.Contains("غير مُفعّل", login.ErrorMessage);
+    }
+
+    [Fact]
+    public async Task APasswordIsRecoveredWithTheCodeTheServerSent()
+    {
+        using var app = new AppHarness(userName: null);
+        var auth = app.Get<AuthService>();
+        var email = (await ServerFixture.SignUpAsync(app, "ندى", Password)).Email;
+
+        Assert.True(await auth.RequestServerRecoveryAsync(email));
+        var sent = await server.Http.GetFromJsonAsync<JsonNode>("/__test/recovery-code?email=" + Uri.EscapeDataString(email));
+        var token = await auth.VerifyServerRecoveryAsync(email, sent!["code"]!.GetValue<string>());
+        Assert.NotNull(token);
+        Assert.True((await auth.CompleteServerRecoveryAsync(email, token, "new-secret-456")).Success);
+
+        Assert.True((await auth.LoginAsync(email, "new-secret-456")).Success);
     }
 
     [Fact]

@@ -43,6 +43,21 @@ public class SubscriptionUpdateTests(ServerFixture server)
     }
 
     [Fact]
+    public async Task ASentPaymentProofStaysPendingAndTheAccountLocked()
+    {
+        using var app = new AppHarness();
+        var subscriptions = app.Get<SubscriptionService>();
+        var receipt = Path.Combine(TestEnvironment.Root, "receipt-" + Guid.NewGuid().ToString("N") + ".png");
+        await File.WriteAllBytesAsync(receipt, [0x89, 0x50, 0x4E, 0x47]);
+        var plan = (await subscriptions.GetPlansAsync()).Plans[0];
+
+        Assert.Null(await subscriptions.SubmitProofAsync(app.User.Email, app.User.Name, plan.Id, receipt));
+
+        var status = await subscriptions.GetStatusAsync(app.User.Email, app.User.Name);
+        Assert.Equal(("expired", "pending"), (status.State, status.LatestProof?.Status));
+    }
+
+    [Fact]
     public async Task ARegisteredUpdateIsFoundDownloadedAndChecked()
     {
         using var app = new AppHarness();
