@@ -71,6 +71,25 @@ public class AuthServerTests(ServerFixture server)
     }
 
     [Fact]
+    public async Task ASignInTakesTheNameAndPictureTheServerKeeps()
+    {
+        using var here = new AppHarness(userName: null);
+        var user = await ServerFixture.SignUpAsync(here, "هدى", Password);
+        using (var device = new AppHarness(userName: null))
+        {
+            var elsewhere = (await device.Get<AuthService>().LoginAsync(user.Email, Password)).User!;
+            var picture = Path.Combine(TestEnvironment.Root, Guid.NewGuid().ToString("N") + ".png");
+            File.WriteAllBytes(picture, [1, 2, 3]);
+            await device.Get<AuthService>().UpdateProfileAsync(elsewhere, "هدى علي", picture);
+        }
+
+        // Back on the first device, whose services keep its own database.
+        var login = await here.Get<AuthService>().LoginAsync(user.Email, Password);
+        Assert.Equal("هدى علي", login.User!.Name);
+        Assert.Equal([1, 2, 3], File.ReadAllBytes(login.User.ProfilePicturePath!));
+    }
+
+    [Fact]
     public async Task WithoutTheServerTheLocalPasswordDecides()
     {
         using var app = new AppHarness(userName: null);

@@ -54,7 +54,7 @@ public class DataSyncTests
         var engine = app.Get<DataSyncEngine>();
         await engine.SyncNowAsync();
 
-        var (_, _, token) = await new ServerAuthClient().LoginAsync(user.Email, "secret-123");
+        var (_, _, token, _) = await new ServerAuthClient().LoginAsync(user.Email, "secret-123");
         var device = new DataSyncClient();
         await device.UpdateAsync("projects", project.SyncUid, new ProjectSyncDto { Name = "جديد", Description = "من جهاز آخر" }, token);
         var folderUid = Guid.NewGuid().ToString();

@@ -1,3 +1,4 @@
+using System.Diagnostics;
 using System.Text.Json;
 using System.Windows;
 using Microsoft.Extensions.DependencyInjection;
@@ -16,6 +17,8 @@ namespace TaskManager;
 public partial class App : Application
 {
     private ServiceProvider? _services;
+    /// <summary>The shell, once the main window shows; the widgets-only start has none.</summary>
+    private MainViewModel? _shell;
 
     protected override async void OnStartup(StartupEventArgs e)
     {
@@ -80,7 +83,8 @@ public partial class App : Application
             return;
         }
 
-        var shell = _services.GetRequiredService<MainViewModel>();
+        var shell = _shell = _services.GetRequiredService<MainViewModel>();
+        shell.ProfileVm.SignOutRequested += SignOut;
         var window = new MainWindow(shell, _services.GetRequiredService<GlobalHotkeyService>(),
             _services.GetRequiredService<IdleMonitorService>(), _services.GetRequiredService<SecuritySettingsService>());
         MainWindow = window;
@@ -155,7 +159,9 @@ public partial class App : Application
         appointments.ReminderDue += n =>
         {
             AlarmSoundPlayer.Resolve(n.Sound).Play();
-            ShowReminder(n.Message, null);
+            // Yes opens the appointment on its tab, when the main window shows the tabs.
+            ShowReminder(n.Message, _shell is { SubscriptionVm.IsLocked: false } shell ? () => shell.OpenAppointmentAsync(n.AppointmentId) : null,
+                question: "فتح الموعد؟");
         };
         appointments.Start();
 
@@ -172,16 +178,30 @@ public partial class App : Application
 
     /// <summary>
     /// A plain reminder box, shown after the service has marked the reminder fired, so that Yes
-    /// (snooze ten minutes) arms it again.
+    /// (by default: snooze ten minutes, which arms it again) runs <paramref name="onYes"/>.
     /// </summary>
-    private void ShowReminder(string text, Func<Task>? snooze, Action? closed = null) =>
+    private void ShowReminder(string text, Func<Task>? onYes, Action? closed = null, string question = "تأجيل التذكير 10 دقائق؟") =>
         Dispatcher.BeginInvoke(() =>
         {
-            var answer = MessageBox.Show(snooze == null ? text : text + "\n\nتأجيل التذكير 10 دقائق؟", "تذكير",
-                snooze == null ? MessageBoxButton.OK : MessageBoxButton.YesNo, MessageBoxImage.Information);
+            var answer = MessageBox.Show(onYes == null ? text : text + "\n\n" + question, "تذكير",
+                onYes == null ? MessageBoxButton.OK : MessageBoxButton.YesNo, MessageBoxImage.Information);
             closed?.Invoke();
-            if (answer == MessageBoxResult.Yes) _ = snooze!();
+            if (answer == MessageBoxResult.Yes) _ = onYes!();
         });
+
+    /// <summary>
+    /// Signs out and shows the sign-in window again: the auto-login is cleared and the app starts
+    /// anew, so that the next sign-in runs every start step for that user on fresh services (the
+    /// page view models and their timers belong to the user who signed in); this instance closes
+    /// its main, note and widget windows as it ends.
+    /// </summary>
+    private void SignOut()
+    {
+        _services!.GetRequiredService<UserSession>().SignOut();
+        _services.GetRequiredService<SavedLoginService>().ClearAutoLogin();
+        Process.Start(Environment.ProcessPath!);
+        Shutdown();
+    }
 
     protected override void OnExit(ExitEventArgs e)
     {

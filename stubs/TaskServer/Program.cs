@@ -49,7 +49,8 @@ auth.MapPost("/login", async (HttpRequest request) =>
         if (account is null) return Json.Error(404, "no account for this email");
         if (account.Password != password) return Json.Error(401, "wrong password");
         if (!account.Verified) return Json.Error(403, "account not verified");
-        return Results.Json(new { name = account.Name, access_token = state.IssueToken(account) });
+        var avatarUrl = account.Avatar is null ? null : $"{request.Scheme}://{request.Host}/api/taskmanager-app/auth/avatar/{account.Id}";
+        return Results.Json(new { name = account.Name, avatar_url = avatarUrl, access_token = state.IssueToken(account) });
     }
 });
 
@@ -128,6 +129,15 @@ auth.MapPut("/name", async (HttpRequest request) =>
         if (string.IsNullOrWhiteSpace(name)) return Json.Error(400, "name is required");
         user.Name = name.Trim();
         return Results.NoContent();
+    }
+});
+
+// The uploaded picture, at the address that login gives.
+auth.MapGet("/avatar/{id:int}", (int id) =>
+{
+    lock (state.Gate)
+    {
+        return state.FindById(id)?.Avatar is { } avatar ? Results.Bytes(avatar, "application/octet-stream") : Json.Error(404, "no picture");
     }
 });
 

@@ -137,7 +137,7 @@ public class AuthService
     {
         email = email.Trim().ToLowerInvariant();
 
-        var (outcome, serverName, accessToken) = await _serverAuth.LoginAsync(email, password);
+        var (outcome, serverName, accessToken, avatarUrl) = await _serverAuth.LoginAsync(email, password);
 
         switch (outcome)
         {
@@ -164,6 +164,8 @@ public class AuthService
                         user.ServerAccessToken = accessToken;
                     }
                     await _db.SaveChangesResilientlyAsync();
+                    // The profile the server keeps (name and picture) comes along with the sign-in.
+                    await RefreshProfileFromServerAsync(user.Id, serverName, avatarUrl);
                     return AuthResult.Ok(user);
                 }
 

@@ -8,7 +8,7 @@ namespace TaskManager.Services;
 /// <summary>
 /// Client of the sign-in server, on /api/taskmanager-app/auth/*:
 ///   POST register {email,password,name} → {access_token}
-///   POST login {email,password} → {name,access_token}; 401 wrong password, 403 unverified, 404 no account
+///   POST login {email,password} → {name,avatar_url,access_token}; 401 wrong password, 403 unverified, 404 no account
 ///   POST check-email {email} → {exists}
 ///   POST recovery {email}; POST recovery/verify {email,code} → {access_token}
 ///   PUT password {password}, PUT email {email}, PUT name {name}, POST avatar (multipart "avatar"), with the token.
@@ -27,6 +27,7 @@ public class ServerAuthClient
     private sealed class TokenReply
     {
         [JsonPropertyName("name")] public string? Name { get; set; }
+        [JsonPropertyName("avatar_url")] public string? AvatarUrl { get; set; }
         [JsonPropertyName("access_token")] public string? AccessToken { get; set; }
         [JsonPropertyName("exists")] public bool Exists { get; set; }
     }
@@ -65,7 +66,7 @@ public class ServerAuthClient
         catch { return null; }
     }
 
-    public async Task<(LoginOutcome Outcome, string? Name, string? AccessToken)> LoginAsync(string email, string password)
+    public async Task<(LoginOutcome Outcome, string? Name, string? AccessToken, string? AvatarUrl)> LoginAsync(string email, string password)
     {
         try
         {
@@ -74,14 +75,14 @@ public class ServerAuthClient
             {
                 case HttpStatusCode.OK:
                     var reply = await response.Content.ReadFromJsonAsync<TokenReply>();
-                    return (LoginOutcome.Success, reply?.Name, reply?.AccessToken);
-                case HttpStatusCode.Unauthorized: return (LoginOutcome.InvalidPassword, null, null);
-                case HttpStatusCode.Forbidden: return (LoginOutcome.Unverified, null, null);
-                case HttpStatusCode.NotFound: return (LoginOutcome.NotFound, null, null);
-                default: return (LoginOutcome.NetworkError, null, null);
+                    return (LoginOutcome.Success, reply?.Name, reply?.AccessToken, reply?.AvatarUrl);
+                case HttpStatusCode.Unauthorized: return (LoginOutcome.InvalidPassword, null, null, null);
+                case HttpStatusCode.Forbidden: return (LoginOutcome.Unverified, null, null, null);
+                case HttpStatusCode.NotFound: return (LoginOutcome.NotFound, null, null, null);
+                default: return (LoginOutcome.NetworkError, null, null, null);
             }
         }
-        catch { return (LoginOutcome.NetworkError, null, null); }
+        catch { return (LoginOutcome.NetworkError, null, null, null); }
     }
 
     public Task UpdatePasswordAsync(string accessToken, string newPassword) =>

@@ -79,7 +79,7 @@ public class KanbanColumnView
 public partial class MainViewModel : ObservableObject
 {
     /// <summary>Tab order of MainWindow's TabControl.</summary>
-    public const int TasksTab = 1, SubscriptionTab = 10, SettingsTab = 11;
+    public const int TasksTab = 1, AppointmentsTab = 5, SubscriptionTab = 10, SettingsTab = 11;
 
     private readonly IServiceProvider _services;
     private readonly StickyNoteWindowManager _noteWindows;
@@ -245,6 +245,14 @@ public partial class MainViewModel : ObservableObject
         // Other pages delete to the trash too, and the reminder poll moves the alarms it rings.
         _ = TrashVm.LoadAsync();
         _ = AlarmsVm.LoadAsync();
+    }
+
+    /// <summary>Opens an appointment on its tab, for the appointment reminder.</summary>
+    public Task OpenAppointmentAsync(int appointmentId)
+    {
+        TaskDetail = null;
+        SelectedTabIndex = AppointmentsTab;
+        return AppointmentsVm.OpenAppointmentAsync(appointmentId);
     }
 
     private void OpenTaskDetail(TaskItem task)

@@ -1,6 +1,8 @@
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
+using MaterialDesignThemes.Wpf;
 using TaskManager.Services;
+using TaskManager.Views.Dialogs;
 
 namespace TaskManager.ViewModels
 {
@@ -14,9 +16,17 @@ namespace TaskManager.ViewModels
 
         public event Action EditProfileRequested;
 
-        public ProfileViewModel(UserSession session, SubscriptionViewModel subscriptionVm, SettingsViewModel settingsVm)
+        /// <summary>Raised to sign out, also after the account was deleted; App does the rest.</summary>
+        public event Action? SignOutRequested;
+
+        private readonly UserSession _session;
+        private readonly AuthService _authService;
+
+        public ProfileViewModel(UserSession session, SubscriptionViewModel subscriptionVm, SettingsViewModel settingsVm, AuthService authService)
         {
             SubscriptionVm = subscriptionVm;
+            _session = session;
+            _authService = authService;
             // session.CurrentUser must be set before this view model is built; a null user throws
             // here.
             var user = session.CurrentUser;
@@ -40,6 +50,18 @@ namespace TaskManager.ViewModels
         private void EditProfile()
         {
             EditProfileRequested?.Invoke();
+        }
+
+        [RelayCommand]
+        private void SignOut() => SignOutRequested?.Invoke();
+
+        [RelayCommand]
+        private async Task DeleteAccountAsync()
+        {
+            var confirmed = await DialogHost.Show(new ConfirmDialog("سيُحذف حسابك وكل بياناته من هذا الجهاز نهائيًا. متابعة؟"), "RootDialog");
+            if (confirmed is not true) return;
+            await _authService.DeleteAccountAsync(_session.CurrentUser!);
+            SignOutRequested?.Invoke();
         }
     }
 }

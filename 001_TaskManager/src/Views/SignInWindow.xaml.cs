@@ -63,7 +63,7 @@ public partial class SignInWindow : Window
     {
         var email = RecoveryEmailBox.Text;
         StatusText.Text = !await _auth.HasServerAccountAsync(email)
-            ? "لا يوجد حساب على الخادم بهذا البريد الإلكتروني."
+            ? "لا يوجد حساب على الخادم بهذا البريد الإلكتروني؛ أدخل كلمة المرور الجديدة لحسابك على هذا الجهاز."
             : await _auth.RequestServerRecoveryAsync(email)
                 ? "أُرسل رمز الاستعادة إلى بريدك الإلكتروني."
                 : "تعذّر إرسال الرمز، تحقق من اتصالك بالإنترنت.";
@@ -72,6 +72,12 @@ public partial class SignInWindow : Window
     private async void Reset_Click(object sender, RoutedEventArgs e)
     {
         var email = RecoveryEmailBox.Text;
+        // Without a server account the password of the account on this device is set directly.
+        if (!await _auth.HasServerAccountAsync(email))
+        {
+            if (await RunAsync(() => _auth.ResetPasswordAsync(email, NewPasswordBox.Password)) is { } local) Finish(local);
+            return;
+        }
         var token = await _auth.VerifyServerRecoveryAsync(email, CodeBox.Text.Trim());
         if (token == null)
         {
