@@ -427,6 +427,105 @@ rooms.MapDelete("/members/{id:int}", (int id, string? room_code, HttpRequest req
     }
 });
 
+// ---------------------------------------------------------------- room chat (/sync/notes)
+
+// The room when the caller is one of its members; null otherwise.
+Room? MemberRoom(Account user, string? code) =>
+    code != null && state.Rooms.TryGetValue(code, out var room) && room.Members.Contains(user.Id) ? room : null;
+
+// The message with this id in a room the caller is in, with that room; null when there is none.
+(Room Room, RoomNote Note)? FindNote(Account user, string? id)
+{
+    foreach (var room in state.Rooms.Values.Where(r => r.Members.Contains(user.Id)))
+    {
+        if (room.Notes.Find(n => Json.Text(n.Row, "id") == id) is { } note) return (room, note);
+    }
+    return null;
+}
+
+sync.MapGet("/notes", (string? room_code, HttpRequest request) =>
+{
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (MemberRoom(user, room_code) is not { } room) return Reason("not_member");
+        return Results.Json(new JsonArray(room.Notes.Select(n => n.Row.DeepClone()).ToArray()));
+    }
+});
+
+sync.MapPost("/notes", async (HttpRequest request) =>
+{
+    var row = await Json.ReadObjectAsync(request);
+    if (row is null || string.IsNullOrEmpty(Json.Text(row, "id"))) return Json.Error(400, "id is required");
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (MemberRoom(user, Json.Text(row, "room_code")) is not { } room) return Reason("not_member");
+        room.Notes.Add(new RoomNote(user.Id, row));
+        return Results.Json(row.DeepClone(), statusCode: 201);
+    }
+});
+
+// Only the sender changes his message (an edit, or the deleted marker) or deletes it for good.
+sync.MapPatch("/notes/{id}", async (HttpRequest request) =>
+{
+    var id = Json.RawSegment(request, 0);
+    var content = Json.Text(await Json.ReadObjectAsync(request), "content");
+    if (content is null) return Json.Error(400, "content is required");
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (FindNote(user, id) is not { } found || found.Note.SenderId != user.Id) return Json.Error(404, $"no message {id} of yours");
+        Json.Set(found.Note.Row, "content", content);
+        Json.Set(found.Note.Row, "updated_at", JsonValue.Create(DateTime.UtcNow));
+        return Results.NoContent();
+    }
+});
+
+sync.MapDelete("/notes/{id}", (HttpRequest request) =>
+{
+    var id = Json.RawSegment(request, 0);
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (FindNote(user, id) is not { } found || found.Note.SenderId != user.Id) return Json.Error(404, $"no message {id} of yours");
+        found.Room.Notes.Remove(found.Note);
+        found.Room.Receipts.RemoveAll(r => Json.Text(r, "note_id") == id);
+        return Results.NoContent();
+    }
+});
+
+sync.MapPost("/notes/receipts", async (HttpRequest request) =>
+{
+    var row = await Json.ReadObjectAsync(request);
+    var noteId = Json.Text(row, "note_id");
+    var reader = Json.Text(row, "reader_name");
+    if (row is null || string.IsNullOrEmpty(noteId) || string.IsNullOrEmpty(reader)) return Json.Error(400, "note_id and reader_name are required");
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (FindNote(user, noteId) is not { } found) return Json.Error(404, $"no message {noteId}");
+        var receipts = found.Room.Receipts;
+        var index = receipts.FindIndex(r => Json.Text(r, "note_id") == noteId && Json.Text(r, "reader_name") == reader);
+        // A message once read stays read.
+        if (index < 0) receipts.Add(row);
+        else if (Json.Text(receipts[index], "status") != "read") receipts[index] = row;
+        return Results.NoContent();
+    }
+});
+
+// The receipts of the caller's own messages in the room.
+sync.MapGet("/notes/receipts", (string? room_code, HttpRequest request) =>
+{
+    lock (state.Gate)
+    {
+        if (state.UserOf(request) is not { } user) return Results.Unauthorized();
+        if (MemberRoom(user, room_code) is not { } room) return Reason("not_member");
+        var own = room.Notes.Where(n => n.SenderId == user.Id).Select(n => Json.Text(n.Row, "id")).ToHashSet();
+        return Results.Json(new JsonArray(room.Receipts.Where(r => own.Contains(Json.Text(r, "note_id"))).Select(r => r.DeepClone()).ToArray()));
+    }
+});
+
 // ---------------------------------------------------------------- subscriptions
 
 var plans = new

@@ -23,7 +23,13 @@ public sealed class Room
     public int OwnerId { get; init; }
     public List<int> Members { get; } = new();
     public HashSet<int> Removed { get; } = new();
+    /// <summary>The room's chat: each message as sent, with the account that sent it.</summary>
+    public List<RoomNote> Notes { get; } = new();
+    /// <summary>Receipts as sent, one per message and reader.</summary>
+    public List<JsonObject> Receipts { get; } = new();
 }
+
+public sealed record RoomNote(int SenderId, JsonObject Row);
 
 public sealed record ActiveSubscription(string PlanId, DateTime? ExpiresAt);
 

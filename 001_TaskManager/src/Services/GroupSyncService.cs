@@ -97,6 +97,29 @@ public class GroupSyncService
 
     public Task<List<RemoteProjectDto>> GetProjectsAsync(string roomCode) => GetAsync<RemoteProjectDto>("/projects", roomCode);
 
+    public Task<List<SharedNote>> GetNotesAsync(string roomCode) => GetAsync<SharedNote>("/notes", roomCode);
+
+    public Task SendNoteAsync(SharedNote note) => PostAsync("/notes", note);
+
+    /// <summary>Edits an own message; a delete that leaves its trace sends <see cref="ChatMessage.DeletedMarker"/>.</summary>
+    public Task UpdateNoteAsync(string noteId, string content) =>
+        PatchAsync($"/notes/{Uri.EscapeDataString(noteId)}", new { content });
+
+    public Task DeleteNoteAsync(string noteId) => DeleteAsync($"/notes/{Uri.EscapeDataString(noteId)}");
+
+    /// <summary>Status is "delivered" or "read"; UpdatedAt is the client's UTC now.</summary>
+    public Task SendNoteReceiptAsync(string noteId, string readerName, string status) =>
+        PostAsync("/notes/receipts", new NoteReceipt { NoteId = noteId, ReaderName = readerName, Status = status, UpdatedAt = DateTime.UtcNow });
+
+    /// <summary>The receipts that others sent for the caller's own messages in the room.</summary>
+    public Task<List<NoteReceipt>> GetNoteReceiptsAsync(string roomCode) => GetAsync<NoteReceipt>("/notes/receipts", roomCode);
+
+    /// <summary>The furthest any reader got with the message: read, else delivered, else only sent.</summary>
+    public static MessageDeliveryStatus StatusOf(string noteId, IEnumerable<NoteReceipt> receipts) => receipts
+        .Where(r => r.NoteId == noteId)
+        .Select(r => r.Status == "read" ? MessageDeliveryStatus.Read : MessageDeliveryStatus.Delivered)
+        .DefaultIfEmpty(MessageDeliveryStatus.Sent).Max();
+
     /// <summary>
     /// EditedAt is the client's clock in UTC, not a server timestamp.
     /// </summary>
