@@ -107,6 +107,7 @@ public partial class App : Application
         services.AddSingleton<AppointmentsViewModel>();
         services.AddSingleton<TimelineViewModel>();
         services.AddSingleton<AboutViewModel>();
+        services.AddSingleton<SharedNotesViewModel>();
         services.AddSingleton<MainViewModel>();
         return services.BuildServiceProvider();
     }

@@ -94,6 +94,7 @@ public partial class MainViewModel : ObservableObject
     public ProfileViewModel ProfileVm { get; }
     public SettingsViewModel SettingsVm { get; }
     public AboutViewModel AboutVm { get; }
+    public SharedNotesViewModel SharedNotesVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -107,7 +108,7 @@ public partial class MainViewModel : ObservableObject
         ProjectsViewModel projectsVm, AppointmentsViewModel appointmentsVm, TimelineViewModel timelineVm,
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
-        DataSyncEngine syncEngine)
+        DataSyncEngine syncEngine, SharedNotesViewModel sharedNotesVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -121,6 +122,7 @@ public partial class MainViewModel : ObservableObject
         ProfileVm = profileVm;
         SettingsVm = settingsVm;
         AboutVm = aboutVm;
+        SharedNotesVm = sharedNotesVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
@@ -152,6 +154,7 @@ public partial class MainViewModel : ObservableObject
         await ProjectsVm.LoadAsync();
         await AppointmentsVm.LoadAsync();
         await TimelineVm.LoadAsync();
+        await SharedNotesVm.LoadAsync();
     }
 
     private async Task ReloadAsync()

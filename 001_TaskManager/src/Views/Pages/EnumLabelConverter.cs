@@ -5,7 +5,7 @@ using TaskManager.Models;
 namespace TaskManager.Views.Pages;
 
 /// <summary>
-/// Shows the enum values the pages list (status, filter, sort, view mode) by their Arabic names;
+/// Shows the enum values the pages list (status, filter, sort, view mode, delivery) by their Arabic names;
 /// any other value is shown as it is.
 /// </summary>
 public class EnumLabelConverter : IValueConverter
@@ -38,6 +38,10 @@ public class EnumLabelConverter : IValueConverter
         [TaskViewMode.Calendar] = "تقويم",
         [TaskViewMode.Timeline] = "خط زمني",
         [TaskViewMode.Today] = "اليوم",
+
+        [MessageDeliveryStatus.Sent] = "أُرسلت",
+        [MessageDeliveryStatus.Delivered] = "وصلت",
+        [MessageDeliveryStatus.Read] = "قُرئت",
     };
 
     public object? Convert(object? value, Type targetType, object? parameter, CultureInfo culture)
