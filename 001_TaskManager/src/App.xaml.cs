@@ -127,6 +127,7 @@ public partial class App : Application
         services.AddSingleton<TrashViewModel>();
         services.AddSingleton<AlarmsViewModel>();
         services.AddSingleton<ReportsViewModel>();
+        services.AddSingleton<SharedNotesViewModel>();
         services.AddSingleton<MainViewModel>();
         return services.BuildServiceProvider();
     }

@@ -99,6 +99,7 @@ public partial class MainViewModel : ObservableObject
     public TrashViewModel TrashVm { get; }
     public AlarmsViewModel AlarmsVm { get; }
     public ReportsViewModel ReportsVm { get; }
+    public SharedNotesViewModel SharedNotesVm { get; }
 
     public ObservableCollection<StickyNote> StickyNotes { get; } = new();
 
@@ -113,7 +114,7 @@ public partial class MainViewModel : ObservableObject
         SubscriptionViewModel subscriptionVm, ProfileViewModel profileVm, SettingsViewModel settingsVm,
         AboutViewModel aboutVm, RoomMembershipService roomStatus, TaskWidgetWindowManager widgets,
         DataSyncEngine syncEngine,
-        TrashViewModel trashVm, AlarmsViewModel alarmsVm, ReportsViewModel reportsVm)
+        TrashViewModel trashVm, AlarmsViewModel alarmsVm, ReportsViewModel reportsVm, SharedNotesViewModel sharedNotesVm)
     {
         _services = services;
         _noteWindows = noteWindows;
@@ -131,6 +132,7 @@ public partial class MainViewModel : ObservableObject
         TrashVm = trashVm;
         AlarmsVm = alarmsVm;
         ReportsVm = reportsVm;
+        SharedNotesVm = sharedNotesVm;
 
         TasksVm.TaskDetailRequested += OpenTaskDetail;
         // A change in the task list refreshes the trash's count and the reports.
@@ -166,6 +168,7 @@ public partial class MainViewModel : ObservableObject
         TasksVm.AttachStickyNotes(StickyNotes, _noteWindows, DeleteStickyNoteCommand, MoveStickyNoteCommand);
         await TasksVm.LoadAsync();
         await AppointmentsVm.LoadAsync();
+        await SharedNotesVm.LoadAsync();
     }
 
     /// <summary>

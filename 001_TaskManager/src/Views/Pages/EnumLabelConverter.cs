@@ -5,8 +5,8 @@ using TaskManager.Models;
 namespace TaskManager.Views.Pages;
 
 /// <summary>
-/// Shows the enum values the pages list (status, filter, sort, view mode, sharing mode) by their
-/// Arabic names; any other value is shown as it is.
+/// Shows the enum values the pages list (status, filter, sort, view mode, sharing mode, delivery) by
+/// their Arabic names; any other value is shown as it is.
 /// </summary>
 public class EnumLabelConverter : IValueConverter
 {
@@ -42,6 +42,9 @@ public class EnumLabelConverter : IValueConverter
         [TaskSharingMode.ReadOnly] = "للقراءة فقط",
         [TaskSharingMode.RestrictedEdit] = "تعديل محدود",
         [TaskSharingMode.EditableByAll] = "التعديل للجميع",
+        [MessageDeliveryStatus.Sent] = "أُرسلت",
+        [MessageDeliveryStatus.Delivered] = "وصلت",
+        [MessageDeliveryStatus.Read] = "قُرئت",
     };
 
     public object? Convert(object? value, Type targetType, object? parameter, CultureInfo culture)
