@@ -13,6 +13,7 @@ public enum PackIconKind
     CircleMedium,
     CircleOutline,
     Close,
+    ContentCopy,
     Delete,
     DotsVertical,
     DragVertical,

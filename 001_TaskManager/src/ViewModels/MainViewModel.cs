@@ -138,6 +138,8 @@ public partial class MainViewModel : ObservableObject
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         HomeVm.TasksRequested += () => SelectedTabIndex = TasksTab;
+        // A project's "show tasks" opens the task list with that project's tasks alone.
+        ProjectsVm.ProjectTasksRequested += id => { SelectedTabIndex = TasksTab; _ = TasksVm.LoadForProjectAsync(id); };
         // The projects' task counts and the timeline follow the task list, as Home and Smart
         // Periods do.
         TasksVm.DataChanged += ReloadTaskPages;
@@ -251,6 +253,7 @@ public partial class MainViewModel : ObservableObject
     {
         var detail = ActivatorUtilities.CreateInstance<TaskDetailViewModel>(_services, task);
         detail.BackRequested += () => TaskDetail = null;
+        detail.RenameRequested += title => TasksVm.RenameTaskAsync(task, title);
         TaskDetail = detail;
         _ = detail.LoadEntriesAsync();
     }

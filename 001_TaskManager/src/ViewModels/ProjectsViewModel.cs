@@ -67,6 +67,9 @@ namespace TaskManager.ViewModels
 
         [ObservableProperty] private bool _hasNoProjects;
 
+        /// <summary>Asks the shell to show the project's tasks (by its id) on the Tasks tab.</summary>
+        public event Action<int>? ProjectTasksRequested;
+
         public ProjectsViewModel(
             ProjectService projectService,
             GroupSyncService groupSyncService,
@@ -215,6 +218,9 @@ namespace TaskManager.ViewModels
                 await LoadAsync();
             }
         }
+
+        [RelayCommand]
+        private void ShowProjectTasks(ProjectItemViewModel item) => ProjectTasksRequested?.Invoke(item.Project.Id);
 
         [RelayCommand]
         private async Task DeleteProjectAsync(ProjectItemViewModel item)

@@ -24,6 +24,8 @@ public partial class TaskDetailViewModel : ObservableObject
     public TaskItem Task { get; }
     public event Action? BackRequested;
     public event Func<Task>? SaveRequested;
+    /// <summary>Asks the task list to rename the task (TasksViewModel.RenameTaskAsync).</summary>
+    public event Func<string, Task>? RenameRequested;
     public bool IsRunningNotPaused => IsTracking && !IsPaused;
 
     [ObservableProperty]
@@ -221,6 +223,14 @@ public partial class TaskDetailViewModel : ObservableObject
         }
         _tickTimer.Stop();
         BackRequested?.Invoke();
+    }
+
+    /// <summary>A blank title is not saved, as in the task dialog.</summary>
+    [RelayCommand]
+    private async Task RenameAsync(string title)
+    {
+        if (!string.IsNullOrWhiteSpace(title) && RenameRequested != null)
+            await RenameRequested(title.Trim());
     }
 
     public async Task SaveContentSummaryAsync(string? contentSummary, bool useChatContentForSummary)

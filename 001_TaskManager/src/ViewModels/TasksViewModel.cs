@@ -61,7 +61,7 @@ public partial class TasksViewModel : ObservableObject
     // Identity, sync and navigation properties that a duplicated task must not inherit.
     private static readonly HashSet<string> NotCopiedTaskProperties = new()
     {
-        "Id", "RemoteId", "OwnerName", "LastEditedBy", "LastEditedAt", "Project", "Folder", "SubTasks", "ReminderFired"
+        "Id", "SyncUid", "SyncEverSynced", "LinkedFilePath", "RemoteId", "OwnerName", "LastEditedBy", "LastEditedAt", "Project", "Folder", "SubTasks", "ReminderFired"
     };
 
     public TasksViewModel(TaskService taskService, ProjectService projectService, FolderService folderService, FolderFileService fileService, GroupSyncService groupSyncService, SharedNotesConfigService syncConfigService, KanbanSettingsService kanbanSettingsService, UserSession session, StickyNoteService stickyNoteService, DataSyncEngine syncEngine, RoomMembershipService roomStatus)
@@ -358,6 +358,7 @@ public partial class TasksViewModel : ObservableObject
         // rows are included in that removal.
         foreach (var task in Tasks.Where(t => t.ProjectId != projectId).ToList())
             Tasks.Remove(task);
+        RefreshView();
     }
 
     // Pulls the room's shared tasks: other members' tasks show up as ghost rows (Id 0, not stored

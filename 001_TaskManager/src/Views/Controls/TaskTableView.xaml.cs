@@ -339,6 +339,17 @@ public partial class TaskTableView : UserControl
         await vm.MoveTasksAsync(tasks, targetFolderId);
     }
 
+    /// <summary>Copies of the selected tasks go into the picked folder, or to the top level.</summary>
+    private async void BulkCopyToFolder_Click(object sender, RoutedEventArgs e)
+    {
+        if (DataContext is not TasksViewModel vm) return;
+        var tasks = TasksGrid.SelectedItems.OfType<TaskItem>().ToList();
+        var pick = await DialogHost.Show(new ContainerPickerDialog("نسخ إلى مجلد",
+            $"اختر المجلد الذي تريد نسخ {tasks.Count} مهمة إليه", "نسخ", vm.Folders, true, "المستوى الأعلى (بلا مجلد أب)", null), "RootDialog");
+        if (pick == ContainerPickerDialog.RootContainer || pick is Folder)
+            await vm.DuplicateTasksAsync(tasks, (pick as Folder)?.Id);
+    }
+
     private async void BulkChangeDueDate_Click(object sender, RoutedEventArgs e)
     {
         if (DataContext is not TasksViewModel vm) return;
