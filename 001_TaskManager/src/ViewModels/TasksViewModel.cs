@@ -1151,6 +1151,15 @@ public partial class TasksViewModel : ObservableObject
         await ReloadFoldersAsync();
     }
 
+    /// <summary>The breadcrumb menu's "new container": a name and colour; the icon starts as the default.</summary>
+    [RelayCommand]
+    private async Task NewContainerAsync()
+    {
+        if (await DialogHost.Show(new FolderNameDialog(title: "حاوية جديدة", confirmText: "إنشاء", placeholder: "", showColorPicker: true), "RootDialog") is not FolderDialogResult result) return;
+        await AddContainerAsync(result.Name, result.Color, null);
+        await ReloadFoldersAsync();
+    }
+
     [RelayCommand]
     private async Task EditFolderAsync(Folder folder)
     {

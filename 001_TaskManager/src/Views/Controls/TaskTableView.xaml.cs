@@ -908,11 +908,65 @@ public partial class TaskTableView : UserControl
     private void MoreButton_Click(object sender, RoutedEventArgs e)
     {
         if (sender is not Button { ContextMenu: { } menu } button) return;
+        if (button.DataContext is FolderRow row)
+        {
+            ShowFolderMenu(button, row.Folder);
+            return;
+        }
         // The context menu lives outside the row's visual tree, so the row item is stored on the
         // menu and ExecuteStatusCommand reads it back through MenuItem.Parent.
         menu.Tag = button.DataContext;
         menu.PlacementTarget = button;
         menu.IsOpen = true;
+    }
+
+    /// <summary>
+    /// A folder row's "More" menu, built from the folder's state on each click: move (containers
+    /// never move), and for a container its name, colour and icon; then tag colour and favourite.
+    /// </summary>
+    private void ShowFolderMenu(Button button, Folder folder)
+    {
+        if (DataContext is not TasksViewModel vm) return;
+        int[] ids = [folder.Id];
+        var menu = new ContextMenu { PlacementTarget = button };
+        if (!folder.IsContainer)
+        {
+            // The folder's own subtree is left out of the picker, since a folder can't move into it.
+            var subtree = vm.SubtreeIds(folder.Id);
+            menu.Items.Add(FolderMenuItem("نقل إلى مجلد", false, async () =>
+            {
+                if (await DialogHost.Show(new ContainerPickerDialog("نقل المجلد", $"اختر المكان الذي تريد نقل مجلد \"{folder.Name}\" إليه", "نقل",
+                    vm.Folders.Where(f => !subtree.Contains(f.Id))), "RootDialog") is Folder target)
+                    await vm.MoveFoldersAsync(ids, target.Id);
+            }));
+        }
+        else
+        {
+            menu.Items.Add(FolderMenuItem("تعديل الحاوية", false, async () =>
+            {
+                if (await DialogHost.Show(new FolderNameDialog("تعديل الحاوية", "حفظ", folder.Name, currentColor: folder.Color, showColorPicker: true), "RootDialog") is FolderDialogResult result)
+                    await vm.UpdateContainerAsync(folder.Id, result.Name, result.Color, folder.IconKind);
+            }));
+            var icons = new MenuItem { Header = "الأيقونة" };
+            foreach (var kind in new[] { PackIconKind.Harddisk, PackIconKind.Home, PackIconKind.FolderOutline, PackIconKind.Star })
+                icons.Items.Add(FolderMenuItem(new PackIcon { Kind = kind }, kind.ToString() == (folder.IconKind ?? "Harddisk"),
+                    () => vm.UpdateContainerAsync(folder.Id, folder.Name, folder.Color, kind.ToString())));
+            menu.Items.Add(icons);
+        }
+        var tags = new MenuItem { Header = "الوسم" };
+        tags.Items.Add(FolderMenuItem("بلا وسم", folder.TagColor == null, () => vm.SetFoldersTagAsync(ids, null)));
+        foreach (var (hex, name) in FolderTags.Palette)
+            tags.Items.Add(FolderMenuItem(name, hex == folder.TagColor, () => vm.SetFoldersTagAsync(ids, hex)));
+        menu.Items.Add(tags);
+        menu.Items.Add(FolderMenuItem("مفضّل", folder.IsFavorite, () => vm.SetFoldersFavoriteAsync(ids, !folder.IsFavorite)));
+        menu.IsOpen = true;
+    }
+
+    private static MenuItem FolderMenuItem(object header, bool isChecked, Func<Task> action)
+    {
+        var item = new MenuItem { Header = header, IsChecked = isChecked };
+        item.Click += async (_, _) => await action();
+        return item;
     }
 
     private void MarkNotStarted_Click(object sender, RoutedEventArgs e)
@@ -926,8 +980,8 @@ public partial class TaskTableView : UserControl
 
     private void ExecuteStatusCommand(object sender, Func<TasksViewModel, IRelayCommand> selector)
     {
-        // Folder and note rows also show this button. For them the menu Tag fails the pattern and
-        // the click does nothing.
+        // Note rows also show this button. For them the menu Tag fails the pattern and the click
+        // does nothing; folder rows get their own menu.
         if (sender is not MenuItem item ||
             item.Parent is not ContextMenu { Tag: TaskItem task }) return;
 
