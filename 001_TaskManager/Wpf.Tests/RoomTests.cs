@@ -16,7 +16,7 @@ public class RoomTests
     private static string NewRoomCode() => Guid.NewGuid().ToString("N")[..8].ToUpperInvariant();
 
     [Fact]
-    public async Task JoinStatusMembersAndRemoval()
+    public async Task JoinStatusLeaveMembersAndRemoval()
     {
         using var owner = new AppHarness(userName: null);
         await ServerFixture.SignUpAsync(owner, "ريم");
@@ -34,6 +34,10 @@ public class RoomTests
         (outcome, status) = await memberRooms.JoinAsync(room);
         Assert.Equal(RoomCallOutcome.Success, outcome);
         Assert.Equal((false, "ريم"), (status!.IsOwner, status.OwnerName));
+        // A guest who leaves is no longer a member, and may join again.
+        Assert.True(await memberRooms.LeaveAsync(room));
+        Assert.Equal(RoomCallOutcome.NotMember, (await memberRooms.StatusAsync(room)).Outcome);
+        await memberRooms.JoinAsync(room);
 
         var listed = Assert.Single(await ownerRooms.GetMembersAsync(room));
         Assert.Equal("خالد", listed.Name);

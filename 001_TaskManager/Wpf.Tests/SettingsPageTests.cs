@@ -15,7 +15,7 @@ public class SettingsPageTests
         var store = h.Get<SharedNotesConfigService>();
         store.Save(new SharedNotesConfig { DataSyncEnabled = true, RoomCode = "OLD12345", OwnRoomCode = "OWN1" });
         var page = new SettingsViewModel(h.Session, h.Get<AuthService>(), h.Get<StartupRegistryService>(), h.Get<StartupSettingsService>(),
-            h.Get<SecuritySettingsService>(), store, h.Get<AiChatSettingsService>(), null!);
+            h.Get<SecuritySettingsService>(), store, h.Get<AiChatSettingsService>(), null!, h.Get<TaskWidgetSettingsService>(), null!);
 
         // What RoomMembershipService writes after the owner removed this user.
         var removed = store.Load();

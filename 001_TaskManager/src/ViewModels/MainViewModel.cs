@@ -153,6 +153,8 @@ public partial class MainViewModel : ObservableObject
         };
         roomStatus.ActiveRoomChangedExternally += () => Dispatch(ReloadAsync);
         widgets.DataChangedByWidget += () => Dispatch(ReloadAsync);
+        // A widget's own close button deletes it, so Settings' widget list drops it.
+        widgets.WidgetRemovedByUser += id => SettingsVm.Widgets.Remove(SettingsVm.Widgets.First(w => w.Id == id));
         TrashService.Restored += _ => Dispatch(ReloadAsync);
         // Notes pulled by a sync pass reach the list and their open windows here; tasks and
         // projects reload themselves.

@@ -1,3 +1,4 @@
+using System.Collections.ObjectModel;
 using CommunityToolkit.Mvvm.ComponentModel;
 using CommunityToolkit.Mvvm.Input;
 using MaterialDesignThemes.Wpf;
@@ -55,6 +56,12 @@ public partial class SettingsViewModel : ObservableObject
     public List<int> IdleLockMinuteOptions { get; } = new() { 1, 2, 5, 10, 15, 30, 60 };
     public List<TaskSharingMode> SharingModeOptions { get; } = Enum.GetValues<TaskSharingMode>().ToList();
 
+    /// <summary>The room's status, members and leaving, for the owner and guest panels.</summary>
+    public RoomMembershipService Room { get; }
+
+    /// <summary>The configured widgets, open or closed.</summary>
+    public ObservableCollection<WidgetConfig> Widgets { get; }
+
     public SettingsViewModel(
         UserSession session,
         AuthService authService,
@@ -63,7 +70,9 @@ public partial class SettingsViewModel : ObservableObject
         SecuritySettingsService securitySettings,
         SharedNotesConfigService sharedNotesConfig,
         AiChatSettingsService aiChatSettings,
-        TaskWidgetWindowManager widgetManager)
+        TaskWidgetWindowManager widgetManager,
+        TaskWidgetSettingsService widgetSettings,
+        RoomMembershipService room)
     {
         _session = session;
         _authService = authService;
@@ -73,6 +82,8 @@ public partial class SettingsViewModel : ObservableObject
         _sharedNotesConfig = sharedNotesConfig;
         _aiChatSettings = aiChatSettings;
         _widgetManager = widgetManager;
+        Room = room;
+        Widgets = new(widgetSettings.Load().Widgets);
 
         // Backing fields are set directly, so loading saves nothing back.
         var user = session.CurrentUser;
@@ -214,6 +225,23 @@ public partial class SettingsViewModel : ObservableObject
         _sharedNotesConfig.Save(config);
     }
 
+    [RelayCommand]
+    private Task LoadRoomMembersAsync() => Room.LoadMembersAsync();
+
+    [RelayCommand]
+    private async Task RemoveRoomMemberAsync(RoomMemberDto member)
+    {
+        var confirmed = await DialogHost.Show(new ConfirmDialog("هل تريد إزالة \"" + member.Name + "\" من غرفتك؟"), "RootDialog");
+        if (confirmed is true) await Room.RemoveMemberAsync(member.Id);
+    }
+
+    /// <summary>The poll joins the room code again, so a guest who left goes back to their own room.</summary>
+    [RelayCommand]
+    private async Task LeaveRoomAsync()
+    {
+        if (await Room.LeaveAsync()) RoomCode = OwnRoomCode;
+    }
+
     partial void OnAiModelChanged(string value) => SaveAiSettings();
     partial void OnAiRequireConfirmationChanged(bool value) => SaveAiSettings();
 
@@ -226,5 +254,12 @@ public partial class SettingsViewModel : ObservableObject
 
     /// <summary>AddNew saves the new widget and opens its window.</summary>
     [RelayCommand]
-    private void AddWidget() => _widgetManager.AddNew();
+    private void AddWidget() => Widgets.Add(_widgetManager.AddNew());
+
+    [RelayCommand]
+    private void RenameWidget(WidgetConfig widget) => _widgetManager.Rename(widget.Id, widget.Name);
+
+    /// <summary>Closes the widget's window and keeps its configuration, so it opens again with the others.</summary>
+    [RelayCommand]
+    private void CloseWidget(WidgetConfig widget) => _widgetManager.Close(widget.Id);
 }
