@@ -140,6 +140,8 @@ public partial class MainViewModel : ObservableObject
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         HomeVm.TasksRequested += () => SelectedTabIndex = TasksTab;
+        // A project's "show tasks" opens the task list with that project's tasks alone.
+        ProjectsVm.ProjectTasksRequested += id => { SelectedTabIndex = TasksTab; _ = TasksVm.LoadForProjectAsync(id); };
         // The projects' task counts and the timeline follow the task list, as Home and Smart
         // Periods do.
         TasksVm.DataChanged += ReloadTaskPages;
@@ -153,6 +155,8 @@ public partial class MainViewModel : ObservableObject
         };
         roomStatus.ActiveRoomChangedExternally += () => Dispatch(ReloadAsync);
         widgets.DataChangedByWidget += () => Dispatch(ReloadAsync);
+        // A widget's own close button deletes it, so Settings' widget list drops it.
+        widgets.WidgetRemovedByUser += id => SettingsVm.Widgets.Remove(SettingsVm.Widgets.First(w => w.Id == id));
         TrashService.Restored += _ => Dispatch(ReloadAsync);
         // Notes pulled by a sync pass reach the list and their open windows here; tasks and
         // projects reload themselves.
@@ -262,6 +266,7 @@ public partial class MainViewModel : ObservableObject
     {
         var detail = ActivatorUtilities.CreateInstance<TaskDetailViewModel>(_services, task);
         detail.BackRequested += () => TaskDetail = null;
+        detail.RenameRequested += title => TasksVm.RenameTaskAsync(task, title);
         TaskDetail = detail;
         _ = detail.LoadEntriesAsync();
     }

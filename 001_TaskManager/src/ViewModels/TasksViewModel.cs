@@ -61,7 +61,7 @@ public partial class TasksViewModel : ObservableObject
     // Identity, sync and navigation properties that a duplicated task must not inherit.
     private static readonly HashSet<string> NotCopiedTaskProperties = new()
     {
-        "Id", "RemoteId", "OwnerName", "LastEditedBy", "LastEditedAt", "Project", "Folder", "SubTasks", "ReminderFired"
+        "Id", "SyncUid", "SyncEverSynced", "LinkedFilePath", "RemoteId", "OwnerName", "LastEditedBy", "LastEditedAt", "Project", "Folder", "SubTasks", "ReminderFired"
     };
 
     public TasksViewModel(TaskService taskService, ProjectService projectService, FolderService folderService, FolderFileService fileService, GroupSyncService groupSyncService, SharedNotesConfigService syncConfigService, KanbanSettingsService kanbanSettingsService, UserSession session, StickyNoteService stickyNoteService, DataSyncEngine syncEngine, RoomMembershipService roomStatus)
@@ -358,6 +358,7 @@ public partial class TasksViewModel : ObservableObject
         // rows are included in that removal.
         foreach (var task in Tasks.Where(t => t.ProjectId != projectId).ToList())
             Tasks.Remove(task);
+        RefreshView();
     }
 
     // Pulls the room's shared tasks: other members' tasks show up as ghost rows (Id 0, not stored
@@ -1147,6 +1148,15 @@ public partial class TasksViewModel : ObservableObject
         if (result == null) return;
 
         await _folderService.AddAsync(result.Name, parent?.Id, result.Color);
+        await ReloadFoldersAsync();
+    }
+
+    /// <summary>The breadcrumb menu's "new container": a name and colour; the icon starts as the default.</summary>
+    [RelayCommand]
+    private async Task NewContainerAsync()
+    {
+        if (await DialogHost.Show(new FolderNameDialog(title: "حاوية جديدة", confirmText: "إنشاء", placeholder: "", showColorPicker: true), "RootDialog") is not FolderDialogResult result) return;
+        await AddContainerAsync(result.Name, result.Color, null);
         await ReloadFoldersAsync();
     }
 
