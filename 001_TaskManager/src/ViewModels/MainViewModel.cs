@@ -79,7 +79,7 @@ public class KanbanColumnView
 public partial class MainViewModel : ObservableObject
 {
     /// <summary>Tab order of MainWindow's TabControl.</summary>
-    public const int TasksTab = 1, AppointmentsTab = 5, SubscriptionTab = 10, SettingsTab = 11;
+    public const int TasksTab = 1, ProjectsTab = 2, AppointmentsTab = 5, ReportsTab = 7, SubscriptionTab = 10, SettingsTab = 11;
 
     private readonly IServiceProvider _services;
     private readonly StickyNoteWindowManager _noteWindows;
@@ -140,8 +140,13 @@ public partial class MainViewModel : ObservableObject
         ProfileVm.EditProfileRequested += () => SelectedTabIndex = SettingsTab;
         // Home's counts open the task list with their filter.
         HomeVm.TasksRequested += () => SelectedTabIndex = TasksTab;
-        // A project's "show tasks" opens the task list with that project's tasks alone.
-        ProjectsVm.ProjectTasksRequested += id => { SelectedTabIndex = TasksTab; _ = TasksVm.LoadForProjectAsync(id); };
+        // A project's "show tasks" opens the task list with that project's filter on, which
+        // ShowAll (Home's "all") clears again.
+        ProjectsVm.ProjectTasksRequested += id =>
+        {
+            SelectedTabIndex = TasksTab;
+            TasksVm.ProjectFilter = TasksVm.Projects.FirstOrDefault(p => p.Id == id) ?? ProjectsVm.Projects.First(p => p.Project.Id == id).Project;
+        };
         // The projects' task counts and the timeline follow the task list, as Home and Smart
         // Periods do.
         TasksVm.DataChanged += ReloadTaskPages;
@@ -252,6 +257,9 @@ public partial class MainViewModel : ObservableObject
         // Other pages delete to the trash too, and the reminder poll moves the alarms it rings.
         _ = TrashVm.LoadAsync();
         _ = AlarmsVm.LoadAsync();
+        // Time tracked and statuses set on the task detail page raise no DataChanged.
+        if (value == ProjectsTab) ReloadTaskPages();
+        if (value == ReportsTab) _ = ReportsVm.LoadAsync();
     }
 
     /// <summary>Opens an appointment on its tab, for the appointment reminder.</summary>

@@ -610,7 +610,9 @@ public partial class TasksViewModel : ObservableObject
                 if (task.SortOrder == i)
                     continue;
                 task.SortOrder = i;
-                await _taskService.UpdateAsync(task);
+                // A ghost row (another member's task, Id 0) is renumbered in memory only.
+                if (task.Id != 0)
+                    await _taskService.UpdateAsync(task);
             }
             else if (ordered[i] is StickyNote note && note.SortOrder != i)
             {
@@ -1044,7 +1046,11 @@ public partial class TasksViewModel : ObservableObject
     {
         if (task.Id == 0) return;
         task.Title = title;
-        await _taskService.UpdateAsync(task);
+        // The detail page keeps the object it opened with; a reload since then put a new one in
+        // the list and the context, and that one is saved.
+        var current = Tasks.FirstOrDefault(t => t.Id == task.Id) ?? task;
+        current.Title = title;
+        await _taskService.UpdateAsync(current);
         RefreshView();
         DataChanged?.Invoke();
     }
