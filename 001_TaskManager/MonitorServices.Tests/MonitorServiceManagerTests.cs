@@ -28,6 +28,18 @@ namespace MonitorServices.Tests
     }
 
     /// <summary>
+    /// A service whose every run throws.
+    /// </summary>
+    public class ThrowingService : CountingService
+    {
+        protected override void OnExecute()
+        {
+            base.OnExecute();
+            throw new InvalidOperationException("run failed");
+        }
+    }
+
+    /// <summary>
     /// MonitorServiceManager is static and Initialize runs once a process, so each test uses names
     /// of its own.
     /// </summary>
@@ -80,6 +92,7 @@ namespace MonitorServices.Tests
         {
             var service = Service("control", StartType.Automatic);
             MonitorServiceManager.Add("control", service, null);
+            Assert.Contains(service, MonitorServiceManager.Values);
             MonitorServiceManager.PauseService("control");
             Assert.True(service.IsPaused);
             Assert.Equal(0, ExecutionsDuring(service));
@@ -93,6 +106,7 @@ namespace MonitorServices.Tests
 
             MonitorServiceManager.Remove(service);
             Assert.False(MonitorServiceManager.ContainsKey("control"));
+            Assert.DoesNotContain(service, MonitorServiceManager.Values);
             Assert.Null(MonitorServiceManager.Get("control"));
             Assert.Equal(0, ExecutionsDuring(service));
             Assert.Throws<ObjectDisposedException>(() => service.TimerState.Timer.Change(0, 50));
@@ -131,6 +145,8 @@ namespace MonitorServices.Tests
 
             MonitorServiceManager.Initialize(settings.MonitorServices);
             Assert.Null(MonitorServiceManager.Get("config-new"));
+            counting.Name = "config-renamed";
+            Assert.Same(counting, MonitorServiceManager.Get("config-renamed"));
             MonitorServiceManager.Remove(counting);
             File.Delete(file);
         }
@@ -149,6 +165,15 @@ namespace MonitorServices.Tests
             MonitorServiceManager.StopService("rename-new");
             Assert.False(service.IsRunning);
             MonitorServiceManager.Remove("rename-new");
+        }
+
+        [Fact]
+        public void ARunThatThrowsIsDroppedAndTheNextOneRuns()
+        {
+            var failing = new ThrowingService { Name = "throwing", Interval = 50, StartType = StartType.Automatic };
+            MonitorServiceManager.Add(failing, null);
+            Assert.True(ExecutionsDuring(failing) > 1);
+            MonitorServiceManager.Remove(failing);
         }
 
         [Fact]

@@ -60,6 +60,13 @@ public class DataSyncTests
         var folderUid = Guid.NewGuid().ToString();
         await device.InsertAsync("folders", new FolderSyncDto { Id = folderUid, Name = "وثائق", IsFavorite = true }, token);
         await device.UpdateAsync("tasks", task.SyncUid, new TaskSyncDto { Title = "نهائي", Status = (int)TaskState.InProgress }, token);
+        // The file's row comes before its content, so its first download fails and a later pass fetches it.
+        var fileUid = Guid.NewGuid().ToString();
+        await device.InsertAsync("folder-files", new FolderFileSyncDto { Id = fileUid, Name = "خطة.txt", ContentUploaded = true }, token);
+        await engine.SyncNowAsync();
+        var content = Path.Combine(TestEnvironment.Root, Guid.NewGuid().ToString("N"));
+        File.WriteAllText(content, "محتوى");
+        await device.UploadFileContentAsync("folder-files", fileUid, content, token);
         await engine.SyncNowAsync();
 
         using var db = app.FreshDb();
@@ -70,6 +77,7 @@ public class DataSyncTests
         Assert.Equal(("وثائق", true), (folder.Name, folder.IsFavorite));
         var pulledTask = db.Tasks.Single();
         Assert.Equal(("نهائي", TaskState.InProgress), (pulledTask.Title, pulledTask.Status));
+        Assert.Equal("محتوى", File.ReadAllText(FileStore.PathOf(db.FolderFiles.Single(f => f.SyncUid == fileUid))));
     }
     [Fact]
     public async Task AFolderDeletedWithItsNoteStaysDeletedAndARestoreSyncsItBack()

@@ -48,13 +48,15 @@ public class ScheduleTests
         var now = DateTime.Now;
         var once = await service.AddAsync(new Alarm { Title = "مرة", Time = now.AddMinutes(-1) });
         var daily = await service.AddAsync(new Alarm { Title = "يومي", Time = now.AddMinutes(-2), RepeatDaily = true });
+        var missed = await service.AddAsync(new Alarm { Title = "فائت", Time = now.AddDays(-3), RepeatDaily = true });
         await service.AddAsync(new Alarm { Title = "معطل", Time = now.AddMinutes(-1), IsEnabled = false });
         await service.AddAsync(new Alarm { Title = "لاحق", Time = now.AddHours(1) });
 
-        Assert.Equal(["مرة", "يومي"], (await service.GetDueAsync(now)).Select(a => a.Title).Order());
+        Assert.Equal(["فائت", "مرة", "يومي"], (await service.GetDueAsync(now)).Select(a => a.Title).Order());
 
         await service.MarkFiredAsync(once.Id);
         await service.MarkFiredAsync(daily.Id);
+        await service.MarkFiredAsync(missed.Id);
 
         Assert.Empty(await service.GetDueAsync(now));
         using (var db = h.FreshDb())

@@ -222,6 +222,8 @@ public class TaskServiceTests
         await h.Get<StickyNoteService>().UpdateAsync(note);
 
         await h.Get<ProjectService>().DeleteAsync(project.Id);
+        // A task saved into the project from a list read before the delete fails, and nothing of it is kept.
+        await Assert.ThrowsAsync<DbUpdateException>(() => h.Get<TaskService>().AddAsync(new TaskItem { Title = "متأخرة", ProjectId = project.Id }));
 
         using var db = h.FreshDb();
         Assert.Empty(db.Projects);

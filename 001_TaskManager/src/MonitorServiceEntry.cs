@@ -280,16 +280,30 @@ namespace TaskManager
 
 			if(timerState != null && timerState.Service != null)
 			{
-				// 执行方法
-				timerState.Service.OnExecute();
+				try
+				{
+					// 执行方法
+					timerState.Service.OnExecute();
+				}
+				catch(Exception)
+				{
+					// A run that throws is dropped; the timer starts again below for the next run.
+				}
 			}
 			
-			// If OnExecute throws, this restart is skipped and the timer stays halted.
-			if(timerState != null && timerState.Timer != null)
+			// A pause or stop made while OnExecute ran keeps the timer halted.
+			if(timerState != null && timerState.Timer != null && timerState.Service.IsRunning && !timerState.Service.IsPaused)
 			{
-				// 启动计时器
-				timerState.Timer.Change(timerState.Service.Interval, 
-						timerState.Service.Interval);
+				try
+				{
+					// 启动计时器
+					timerState.Timer.Change(timerState.Service.Interval, 
+							timerState.Service.Interval);
+				}
+				catch(ObjectDisposedException)
+				{
+					// Release disposed the timer while OnExecute ran; it stays stopped.
+				}
 			}
 		}
         

@@ -139,6 +139,7 @@ namespace TaskManager
 				}
 				// 移除监控服务
 				Current.Remove(name);
+				_cacheServices = null;
 			}
 		}
 		
@@ -302,9 +303,10 @@ namespace TaskManager
 				// 初始化每个服务，然后将服务做为一个注册条目添加到全局集合中.
 				foreach (MonitorServiceData item in allServiceDatas)
 				{
-					// Entries built from config are not passed to InitializeEntry, so renaming
-					// them does not re-key the collection.
+					// Entries built from config are initialized like added ones, so renaming
+					// them re-keys the collection.
 					MonitorServiceEntry entry = new MonitorServiceEntry(item);
+					InitializeEntry(entry);
 					// 添加服务
 					Add(item.Name, entry);
 				}	
@@ -334,6 +336,7 @@ namespace TaskManager
 			{				
 				// 添加服务
 				Current.Set(name, entry);
+				_cacheServices = null;
 			}
 		}
 		

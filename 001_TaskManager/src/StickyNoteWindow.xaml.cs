@@ -433,22 +433,18 @@ public partial class StickyNoteWindow : Window
             : MaterialDesignThemes.Wpf.PackIconKind.WindowMaximize;
     }
 
-    private void AddButton_Click(object sender, RoutedEventArgs e)
+    private async void AddButton_Click(object sender, RoutedEventArgs e)
     {
-        // Taken from the root provider rather than the scope, because it is still used after this
-        // method returns.
+        // Taken from the root provider rather than the scope, because it outlives the scope.
         var windowManager = _serviceProvider.GetRequiredService<StickyNoteWindowManager>();
         using var scope = _serviceProvider.CreateScope();
         var svc = scope.ServiceProvider.GetRequiredService<StickyNoteService>();
 
         // Offset each new note well to avoid stacking directly on top of existing ones.
         var offset = (windowManager.OpenWindowCount % 8) * 28;
-        _ = svc.AddAsync("#FDE68A", Left + 30 + offset, Top + 30 + offset, "ملاحظة جديدة").ContinueWith(t =>
-        {
-            // The continuation runs on a pool thread, so opening the window is marshalled back to
-            // the UI thread.
-            Dispatcher.Invoke(() => windowManager.OpenOrFocus(t.Result));
-        }, TaskScheduler.Default);
+        // The add is awaited inside the scope, and the window opens back on the UI thread.
+        var note = await svc.AddAsync("#FDE68A", Left + 30 + offset, Top + 30 + offset, "ملاحظة جديدة");
+        windowManager.OpenOrFocus(note);
     }
 
     private async void DeleteButton_Click(object sender, RoutedEventArgs e)

@@ -71,14 +71,19 @@ public class AppDbContext : DbContext
                     else entry.OriginalValues.SetValues(dbValues);
                 }
             }
-            catch (Exception ex) when (attempt < maxAttempts && (ex is DbUpdateException || IsTemporarySqliteLock(ex)))
+            catch (Exception ex) when (ex is DbUpdateException || IsTemporarySqliteLock(ex))
             {
-                // A backup Restore may briefly replace the SQLite file. Detach the failed write attempt, wait for the new
-                // file to become usable, then retry.
-                foreach (var entry in ChangeTracker.Entries()
-                             .Where(e => e.State is EntityState.Added or EntityState.Modified or EntityState.Deleted)
-                             .ToList())
-                    entry.State = EntityState.Detached;
+                // A backup Restore may briefly replace the SQLite file. Wait for the new file to become usable, then
+                // retry the same changes. A write that still fails on the last attempt is detached, so that later
+                // saves don't repeat it, and its error reaches the caller.
+                if (attempt >= maxAttempts)
+                {
+                    foreach (var entry in ChangeTracker.Entries()
+                                 .Where(e => e.State is EntityState.Added or EntityState.Modified or EntityState.Deleted)
+                                 .ToList())
+                        entry.State = EntityState.Detached;
+                    throw;
+                }
                 // The wait grows linearly: 250 ms after the first failure and 500 ms after the
                 // second.
                 await Task.Delay(attempt * 250);

@@ -71,13 +71,15 @@ public class AlarmService
         var existing = await _db.Alarms.FirstOrDefaultAsync(a => a.Id == alarmId && a.UserId == userId);
         // An unknown id, or another user's alarm, changes nothing.
         if (existing == null) return;
-        // For example, a daily alarm at 07:00 today moves to 07:00 tomorrow and Fired stays false.
+        // For example, a daily alarm at 07:00 today moves to 07:00 tomorrow and Fired stays false;
+        // one missed for several days moves past now in one step, so it rings once.
         if (existing.RepeatDaily)
         {
             // Daily alarms re-arm by advancing their own date rather than
             // flipping Fired true — otherwise they'd never match "due" again
             // after this particular day.
-            existing.Time = existing.Time.AddDays(1);
+            do existing.Time = existing.Time.AddDays(1);
+            while (existing.Time <= DateTime.Now);
         }
         else
         {

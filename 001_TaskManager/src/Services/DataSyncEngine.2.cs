@@ -122,6 +122,9 @@ namespace TaskManager.Services
                 // folder with a parent.
                 folders = await db.Folders.Where(f => f.Status == "Normal").OrderBy(f => f.ParentFolderId).ToListAsync();
             }
+            // A parent's id may be larger than its child's, so each folder is also put after its parent:
+            // the parent then has its SyncUid when the child refers to it.
+            folders = ParentsFirst(folders, f => f.Id.ToString(), f => f.ParentFolderId?.ToString());
 
             foreach (var f in folders)
             {
@@ -142,7 +145,7 @@ namespace TaskManager.Services
                 };
 
                 // A failed call goes to the Error event and the loop moves on to the next folder.
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -157,8 +160,9 @@ namespace TaskManager.Services
                     }
                 });
 
-                // Runs whether or not the server call succeeded, so a newly made SyncUid is always
-                // kept locally.
+                // A create that failed keeps no SyncUid, so the next run creates the row again.
+                if (isNew && !pushed)
+                    continue;
                 await _database.UpdateFolderAsync(f);
                 await _database.NotifySyncTableChangedAsync("folders");
             }
@@ -208,7 +212,7 @@ namespace TaskManager.Services
                     LastPauseUtc = t.LastPauseUtc.HasValue ? ToMSformat(new DateTimeOffset(t.LastPauseUtc.Value)) : null,
                 };
 
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -221,6 +225,8 @@ namespace TaskManager.Services
                     }
                 });
 
+                if (isNew && !pushed)
+                    continue;
                 await _database.UpdateTaskAsync(t);
                 await _database.NotifySyncTableChangedAsync("tasks");
             }
@@ -253,7 +259,7 @@ namespace TaskManager.Services
                     IsPinned = sticky.IsPinned == 1,
                 };
 
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -266,6 +272,8 @@ namespace TaskManager.Services
                     }
                 });
 
+                if (isNew && !pushed)
+                    continue;
                 await _database.UpdateStickyNoteAsync(sticky);
                 await _database.NotifySyncTableChangedAsync("sticky_notes");
             }
@@ -299,7 +307,7 @@ namespace TaskManager.Services
                     TaskId = entry.TaskId != null ? await _database.GetTaskSyncUidByIdAsync(entry.TaskId.Value) : null,
                 };
 
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -312,6 +320,8 @@ namespace TaskManager.Services
                     }
                 });
 
+                if (isNew && !pushed)
+                    continue;
                 // Time entries and paused sessions are saved through their own ...LinkAsync
                 // methods, not a general update.
                 await _database.UpdateTimeEntryLinkAsync(entry);
@@ -340,7 +350,7 @@ namespace TaskManager.Services
                     EndDatetime = session.EndDatetime.HasValue ? ToMSformat(new DateTimeOffset(session.EndDatetime.Value)) : null,
                 };
 
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -353,6 +363,8 @@ namespace TaskManager.Services
                     }
                 });
 
+                if (isNew && !pushed)
+                    continue;
                 await _database.UpdatePausedTimeSessionLinkAsync(session);
                 await _database.NotifySyncTableChangedAsync("paused_time_sessions");
             }
@@ -387,7 +399,7 @@ namespace TaskManager.Services
                     TaskId = @file.TaskId != null ? await _database.GetTaskSyncUidByIdAsync(@file.TaskId.Value) : null,
                 };
 
-                await tryAsync(async () =>
+                var pushed = await tryAsync(async () =>
                 {
                     if (isNew)
                     {
@@ -400,6 +412,8 @@ namespace TaskManager.Services
                     }
                 });
 
+                if (isNew && !pushed)
+                    continue;
                 await _database.UpdateFolderFileAsync(@file);
                 await _database.NotifySyncTableChangedAsync("folder_files");
             }
@@ -428,10 +442,13 @@ namespace TaskManager.Services
                     _ => false
                 };
 
-                // For a row already gone, the local soft-delete and the queue clear are both
-                // skipped.
+                // For a row already gone, the local soft-delete is skipped, and the queue entry is
+                // cleared.
                 if (gone)
+                {
+                    await _database.ClearSyncDeleteAsync(q.Id);
                     continue;
+                }
 
                 // An unknown table matches no case, so its queue entry is cleared without any
                 // delete.
@@ -468,7 +485,9 @@ namespace TaskManager.Services
                 return;
 
             // Folders first (parent-before-child, root-first)
-            var dynFolders = ((IEnumerable<object>?)data.folders ?? []).ToList();
+            // Each folder is put after its parent, so a grandchild listed before its parent still finds it.
+            var dynFolders = ParentsFirst(((IEnumerable<object>?)data.folders ?? []).ToList(),
+                x => (string?)((dynamic)x).id?.ToString(), x => (string?)((dynamic)x).parentFolderId?.ToString());
             // Roots are applied before children, so a child's parent uid resolves to a local id
             // that already exists.
             var rootFolders = dynFolders.Where(x => (object?)((dynamic)x).parentFolderId == null).ToList();
@@ -547,22 +566,22 @@ namespace TaskManager.Services
                 FolderId = dynT.folderId != null ? await _database.GetFolderIdBySyncUidAsync(dynT.folderId.ToString()) : null,
                 Description = dynT.description?.ToString(),
                 Note = dynT.note?.ToString(),
-                Status = dynT.status?.ToString() ?? 0,
-                Priority = dynT.priority?.ToString() ?? 1,
-                Type = dynT.type?.ToString() ?? 0,
+                Status = Convert.ToInt32(dynT.status?.ToString() ?? "0"),
+                Priority = Convert.ToInt32(dynT.priority?.ToString() ?? "1"),
+                Type = Convert.ToInt32(dynT.type?.ToString() ?? "0"),
                 Location = dynT.location?.ToString(),
                 PausedTime = dynT.pausedTime?.ToString(),
                 PausedReason = dynT.pausedReason?.ToString(),
                 Link = dynT.link?.ToString(),
-                AccumHours = dynT.accumHours?.ToString() ?? 0,
-                AccumMinutes = dynT.accumMinutes?.ToString() ?? 0,
-                AccumSeconds = dynT.accumSeconds?.ToString() ?? 0,
-                PomodoroAccumSeconds = dynT.pomodoroAccumSeconds?.ToString() ?? 0,
+                AccumHours = Convert.ToInt32(dynT.accumHours?.ToString() ?? "0"),
+                AccumMinutes = Convert.ToInt32(dynT.accumMinutes?.ToString() ?? "0"),
+                AccumSeconds = Convert.ToInt32(dynT.accumSeconds?.ToString() ?? "0"),
+                PomodoroAccumSeconds = Convert.ToInt32(dynT.pomodoroAccumSeconds?.ToString() ?? "0"),
                 PomodoroActiveFlag = dynT.pomodoroActiveFlag != null && (bool)dynT.pomodoroActiveFlag ? 1 : 0,
-                WorkType = dynT.workType?.ToString() ?? 0,
+                WorkType = Convert.ToInt32(dynT.workType?.ToString() ?? "0"),
                 PassFail = dynT.passFail?.ToString(),
-                OpenCount = dynT.openCount?.ToString() ?? 0,
-                ProofCount = dynT.proofCount?.ToString() ?? 0,
+                OpenCount = Convert.ToInt32(dynT.openCount?.ToString() ?? "0"),
+                ProofCount = Convert.ToInt32(dynT.proofCount?.ToString() ?? "0"),
                 Deadline = dynT.deadline != null ? DateTime.Parse(dynT.deadline.ToString()) : null,
                 Reminder = dynT.reminder != null ? DateTime.Parse(dynT.reminder.ToString()) : null,
                 Hold = dynT.hold != null ? DateTime.Parse(dynT.hold.ToString()) : null,
@@ -590,7 +609,8 @@ namespace TaskManager.Services
                 Title = dynS.title?.ToString() ?? string.Empty,
                 Description = dynS.description?.ToString(),
                 Content = dynS.content?.ToString(),
-                Status = dynS.status?.ToString() ?? "Normal",
+                // The push sends a note's status as a number, 0 for "Normal", so 0 comes back as "Normal".
+                Status = dynS.status == null || dynS.status.ToString() == "0" ? "Normal" : dynS.status.ToString(),
                 TaskId = dynS.taskId != null ? await _database.GetTaskIdBySyncUidAsync(dynS.taskId.ToString()) : null,
                 IsPinned = dynS.isPinned != null && (bool)dynS.isPinned ? 1 : 0,
             };
@@ -608,8 +628,8 @@ namespace TaskManager.Services
                 SyncUid = dynTE.id.ToString(),
                 TaskId = dynTE.taskId != null ? await _database.GetTaskIdBySyncUidAsync(dynTE.taskId.ToString()) : null,
                 Date = date != null ? DateTime.Parse(date) : null,
-                PausedSeconds = dynTE.pausedSeconds?.ToString() ?? 0,
-                WorkSeconds = dynTE.workSeconds?.ToString() ?? 0,
+                PausedSeconds = Convert.ToInt32(dynTE.pausedSeconds?.ToString() ?? "0"),
+                WorkSeconds = Convert.ToInt32(dynTE.workSeconds?.ToString() ?? "0"),
                 StartSource = dynTE.startSource?.ToString(),
                 StopSource = dynTE.stopSource?.ToString(),
                 Reason = dynTE.reason?.ToString(),
@@ -658,19 +678,43 @@ namespace TaskManager.Services
             await _database.UpsertFolderFileAsync(row);
         }
 
+        /// <summary>
+        /// The rows in their order, except that a row whose parent is in the list too comes after it.
+        /// Rows in a parent cycle keep their order at the end.
+        /// </summary>
+        private static List<T> ParentsFirst<T>(List<T> rows, Func<T, string?> id, Func<T, string?> parentId)
+        {
+            var ids = rows.Select(id).ToHashSet();
+            var placed = new HashSet<string?>();
+            var ordered = new List<T>();
+            var pending = rows;
+            while (pending.Count > 0)
+            {
+                var ready = pending.Where(r => parentId(r) == null || !ids.Contains(parentId(r)) || placed.Contains(parentId(r))).ToList();
+                if (ready.Count == 0)
+                    ready = pending;
+                ordered.AddRange(ready);
+                placed.UnionWith(ready.Select(id));
+                pending = pending.Except(ready).ToList();
+            }
+            return ordered;
+        }
+
         // ---- Try helper: exception -> engine error event
 
-        private async Task tryAsync(Func<Task> action)
+        private async Task<bool> tryAsync(Func<Task> action)
         {
-            // Exceptions are swallowed here and surfaced only through Error. With no subscriber
-            // they are lost.
+            // Exceptions are swallowed here and surfaced only through Error, and the result tells
+            // whether the call got through. With no subscriber they are lost.
             try
             {
                 await action();
+                return true;
             }
             catch (Exception ex)
             {
                 Error?.Invoke(ex);
+                return false;
             }
         }
 

@@ -112,8 +112,8 @@ public partial class DataSyncEngine
             file.SyncDirty = false;
             file.SyncEverSynced = true;
 
-            // Datei-Inhalt für neue Einträge nachladen.
-            if (isNew && dto.ContentUploaded == true)
+            // Datei-Inhalt für neue Einträge nachladen, und für solche, deren Download noch aussteht.
+            if ((isNew || file.StoredName.Length == 0) && dto.ContentUploaded == true)
             {
                 try
                 {

@@ -60,9 +60,10 @@ public static class InlineLinkDetector
             return;
         }
 
-        var matchStartOffset = trimmed.Length - candidate.Length;
-        var linkStart = contentStart.GetPositionAtOffset(matchStartOffset, LogicalDirection.Forward);
-        var linkEnd = contentStart.GetPositionAtOffset(matchStartOffset + candidate.Length, LogicalDirection.Backward);
+        // The candidate starts where the match starts; trimming only shortened its end.
+        var matchStartOffset = match.Index;
+        var linkStart = GetPositionAtTextOffset(contentStart, matchStartOffset, LogicalDirection.Forward);
+        var linkEnd = GetPositionAtTextOffset(contentStart, matchStartOffset + candidate.Length, LogicalDirection.Backward);
         if (linkStart == null || linkEnd == null)
         {
             return;
@@ -91,6 +92,31 @@ public static class InlineLinkDetector
         };
         StyleAsChip(hyperlink);
         hyperlink.RequestNavigate += onNavigate;
+    }
+
+    /// <summary>
+    /// The position <paramref name="offset"/> characters of text after <paramref name="start"/>;
+    /// GetPositionAtOffset alone also counts the element tags, such as a run's start.
+    /// </summary>
+    private static TextPointer? GetPositionAtTextOffset(TextPointer start, int offset, LogicalDirection direction)
+    {
+        for (var position = start; position != null; position = position.GetNextContextPosition(LogicalDirection.Forward))
+        {
+            if (position.GetPointerContext(LogicalDirection.Forward) != TextPointerContext.Text)
+            {
+                continue;
+            }
+
+            var length = position.GetTextRunLength(LogicalDirection.Forward);
+            if (offset <= length)
+            {
+                return position.GetPositionAtOffset(offset, direction);
+            }
+
+            offset -= length;
+        }
+
+        return null;
     }
 
     public static void StyleAsChip(Hyperlink hyperlink)

@@ -241,7 +241,8 @@ public class TrashService
         catch (Exception ex)
         {
             // فكّ كل ما أُضيف حتى لا يُحفظ مع الحفظ التالي.
-            foreach (var tracked in _db.ChangeTracker.Entries().Where(e => e.State == EntityState.Added).ToList())
+            // The trash entry and outbox rows marked removed are let go too, so a later save keeps them.
+            foreach (var tracked in _db.ChangeTracker.Entries().Where(e => e.State is EntityState.Added or EntityState.Deleted).ToList())
                 tracked.State = EntityState.Detached;
             return "تعذّرت الاستعادة: " + (ex.InnerException?.Message ?? ex.Message);
         }

@@ -136,9 +136,9 @@ namespace TaskManager.ViewModels
         private async Task PushProjectAsync(Project project)
         {
             var config = _syncConfigService.Load();
-            // Nothing is pushed without a room code and a RemoteId. Projects created while sync
-            // was off have no RemoteId.
-            if (string.IsNullOrWhiteSpace(config.RoomCode) || string.IsNullOrWhiteSpace(project.RemoteId))
+            // Nothing is pushed while sync is off, nor without a room code and a RemoteId. Projects
+            // created while sync was off have no RemoteId.
+            if (!config.DataSyncEnabled || string.IsNullOrWhiteSpace(config.RoomCode) || string.IsNullOrWhiteSpace(project.RemoteId))
                 return;
             try
             {

@@ -438,11 +438,11 @@ public partial class TasksViewModel : ObservableObject
     private async Task PushTaskAsync(TaskItem task, string actionDescription = "عدّل بيانات المهمة")
     {
         var config = _syncConfigService.Load();
-        // A task without a RemoteId is never pushed, so copies and tasks created while sync was
-        // off stay local.
-        if (string.IsNullOrWhiteSpace(config.RoomCode) || string.IsNullOrWhiteSpace(task.RemoteId))
+        // Nothing is pushed while sync is off. A task without a RemoteId is never pushed, so copies
+        // and tasks created while sync was off stay local.
+        if (!config.DataSyncEnabled || string.IsNullOrWhiteSpace(config.RoomCode) || string.IsNullOrWhiteSpace(task.RemoteId))
         {
-            DebugLog($"PushTaskAsync: early return (no RoomCode or no RemoteId) task={task.Id} Remote={task.RemoteId}");
+            DebugLog($"PushTaskAsync: early return (sync off, no RoomCode or no RemoteId) task={task.Id} Remote={task.RemoteId}");
             return;
         }
 
@@ -916,9 +916,12 @@ public partial class TasksViewModel : ObservableObject
     public async Task PostponeOverdueTasksToTomorrowAsync()
     {
         var tomorrow = DateTime.Today.AddDays(1);
+        var config = _syncConfigService.Load();
         // A snapshot is taken, because Tasks can change during the awaits below.
         foreach (var task in Tasks.Where(t => t.IsOverdue).ToList())
         {
+            // A ghost row moves only in RestrictedEdit mode, as in ChangeStatusAsync.
+            if (task.Id == 0 && config.SharingMode != TaskSharingMode.RestrictedEdit) continue;
             // Keeps the original time of day; only the date moves to tomorrow.
             task.DueDate = tomorrow.Add(task.DueDate!.Value.TimeOfDay);
             if (task.Id != 0)
@@ -1051,6 +1054,7 @@ public partial class TasksViewModel : ObservableObject
         var current = Tasks.FirstOrDefault(t => t.Id == task.Id) ?? task;
         current.Title = title;
         await _taskService.UpdateAsync(current);
+        await PushTaskAsync(current, "عدّل بيانات المهمة");
         RefreshView();
         DataChanged?.Invoke();
     }
