@@ -130,6 +130,12 @@ namespace VersionCheck
                     // Completed has fired.
                     _browser.DocumentCompleted -= _browser_DocumentCompleted;
                 }
+                else if (e.Url == _browser.Url)
+                {
+                    // The page itself, not one of its frames, holds no version line, or failed to
+                    // load: the check ends here, as on a failure.
+                    Application.Exit();
+                }
             }
             catch (Exception ex)
             {

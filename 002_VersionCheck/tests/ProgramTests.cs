@@ -157,6 +157,7 @@ namespace VersionCheck.Tests
         [Theory]
         [InlineData("TaskManager Version 1.x", true)]
         [InlineData("TaskManager Version 2.0", false)]
+        [InlineData("TaskManager 2.0", true)]
         public void UnreadableVersionEndsWithoutWindow(string line, bool withTaskManager)
         {
             WriteConfig("", 1);
