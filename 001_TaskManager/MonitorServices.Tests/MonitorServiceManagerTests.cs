@@ -85,6 +85,13 @@ namespace MonitorServices.Tests
             Assert.False(disabled.IsRunning);
             Assert.Equal(0, ExecutionsDuring(disabled));
             MonitorServiceManager.Remove("add-automatic");
+
+            // A service added under a name already taken replaces the one there, whose timer stops.
+            var replaced = Service("add-replaced", StartType.Automatic);
+            MonitorServiceManager.Add(replaced, null);
+            MonitorServiceManager.Add(Service("add-replaced", StartType.Manual), null);
+            Assert.Equal(0, ExecutionsDuring(replaced));
+            MonitorServiceManager.Remove("add-replaced");
         }
 
         [Fact]

@@ -14,8 +14,8 @@ Public Class Form1
                 Dim lvi As New ListViewItem(proc.ProcessName) ' Kolom 1: Nama
                 lvi.SubItems.Add(proc.Id.ToString())          ' Kolom 2: ID
                 ' WorkingSet64 is in bytes; dividing twice by 1024 gives MB, e.g. 52428800 bytes
-                ' shows as "50.00 MB".
-                lvi.SubItems.Add((proc.WorkingSet64 / 1024 / 1024).ToString("F2") & " MB") ' Kolom 3: Memori
+                ' shows as "50.00 MB", with a point in every culture, as Val reads it when sorting.
+                lvi.SubItems.Add((proc.WorkingSet64 / 1024 / 1024).ToString("F2", Globalization.CultureInfo.InvariantCulture) & " MB") ' Kolom 3: Memori
                 lvi.SubItems.Add(proc.MainWindowTitle)      ' Kolom 4: Judul
                 ListView1.Items.Add(lvi)
             Catch ex As Exception

@@ -61,9 +61,9 @@ namespace TaskManager
 				{
 					if(!string.IsNullOrEmpty(arg))
 					{
-						// Each argument must contain '=', or item[1] throws. A repeated key makes
-						// Hashtable.Add throw.
-						string[] item = arg.Split('=');
+						// Each argument must contain '=', or item[1] throws; the value is all that
+						// follows the first '='. A repeated key makes Hashtable.Add throw.
+						string[] item = arg.Split(new char[] { '=' }, 2);
 						_parameters.Add(item[0], item[1]);
 					}
 				}

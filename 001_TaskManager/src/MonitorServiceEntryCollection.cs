@@ -62,8 +62,8 @@ namespace TaskManager
 		/// <param name="index">输入键在集合的数字索引</param>
 		public void Remove(int index)
 		{
-			// This removal and Set by index do not clear the cache, so Values can still show the
-			// old entries afterwards.
+			// 清除缓存值
+			ClearCache();
 			BaseRemoveAt(index);
 		}
 		
@@ -96,6 +96,7 @@ namespace TaskManager
 		{
 			if(entry != null)
 			{
+				ClearCache();
 				BaseSet(index, entry);
 			}			
 		}

@@ -334,6 +334,12 @@ namespace TaskManager
 		{
 			lock(Current.SyncRoot)
 			{				
+				// An entry already under this name is released before it is replaced, so its timer stops.
+				MonitorServiceEntry replaced = Current.Get(name);
+				if(replaced != null && replaced != entry)
+				{
+					replaced.Release();
+				}
 				// 添加服务
 				Current.Set(name, entry);
 				_cacheServices = null;

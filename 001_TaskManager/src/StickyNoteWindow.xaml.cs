@@ -514,15 +514,16 @@ public partial class StickyNoteWindow : Window
     private async void DueDatePicker_SelectedDateChanged(object sender, SelectionChangedEventArgs e)
     {
         if (_isLoadingAttributes) return;
-        // Clearing the picker leaves DueDate as it was, but the note is still saved.
-        if (DueDatePicker.SelectedDate is { } date)
-            _note.DueDate = date.Date.Add(GetSelectedDueTime());
+        // Clearing the picker clears DueDate.
+        _note.DueDate = DueDatePicker.SelectedDate is { } date ? date.Date.Add(GetSelectedDueTime()) : null;
         await SaveAsync();
     }
 
     /// <summary>Fills the hour/minute/AM-PM pickers from the note's existing due time (defaulting to "now").</summary>
     private void InitializeDueTimePicker()
     {
+        // A caller that is loading already, such as ApplyRemoteUpdate, keeps its flag raised.
+        var wasLoadingAttributes = _isLoadingAttributes;
         _isLoadingAttributes = true;
         try
         {
@@ -541,7 +542,7 @@ public partial class StickyNoteWindow : Window
         }
         finally
         {
-            _isLoadingAttributes = false;
+            _isLoadingAttributes = wasLoadingAttributes;
         }
     }
 

@@ -122,9 +122,6 @@ namespace TaskManager.Services
                 // folder with a parent.
                 folders = await db.Folders.Where(f => f.Status == "Normal").OrderBy(f => f.ParentFolderId).ToListAsync();
             }
-            // A parent's id may be larger than its child's, so each folder is also put after its parent:
-            // the parent then has its SyncUid when the child refers to it.
-            folders = ParentsFirst(folders, f => f.Id.ToString(), f => f.ParentFolderId?.ToString());
 
             foreach (var f in folders)
             {
@@ -485,9 +482,7 @@ namespace TaskManager.Services
                 return;
 
             // Folders first (parent-before-child, root-first)
-            // Each folder is put after its parent, so a grandchild listed before its parent still finds it.
-            var dynFolders = ParentsFirst(((IEnumerable<object>?)data.folders ?? []).ToList(),
-                x => (string?)((dynamic)x).id?.ToString(), x => (string?)((dynamic)x).parentFolderId?.ToString());
+            var dynFolders = ((IEnumerable<object>?)data.folders ?? []).ToList();
             // Roots are applied before children, so a child's parent uid resolves to a local id
             // that already exists.
             var rootFolders = dynFolders.Where(x => (object?)((dynamic)x).parentFolderId == null).ToList();
@@ -676,28 +671,6 @@ namespace TaskManager.Services
             };
 
             await _database.UpsertFolderFileAsync(row);
-        }
-
-        /// <summary>
-        /// The rows in their order, except that a row whose parent is in the list too comes after it.
-        /// Rows in a parent cycle keep their order at the end.
-        /// </summary>
-        private static List<T> ParentsFirst<T>(List<T> rows, Func<T, string?> id, Func<T, string?> parentId)
-        {
-            var ids = rows.Select(id).ToHashSet();
-            var placed = new HashSet<string?>();
-            var ordered = new List<T>();
-            var pending = rows;
-            while (pending.Count > 0)
-            {
-                var ready = pending.Where(r => parentId(r) == null || !ids.Contains(parentId(r)) || placed.Contains(parentId(r))).ToList();
-                if (ready.Count == 0)
-                    ready = pending;
-                ordered.AddRange(ready);
-                placed.UnionWith(ready.Select(id));
-                pending = pending.Except(ready).ToList();
-            }
-            return ordered;
         }
 
         // ---- Try helper: exception -> engine error event

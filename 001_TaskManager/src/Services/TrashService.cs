@@ -19,6 +19,7 @@ public class TrashService
     public static event Action<string>? Restored;
 
     private static DateTime _lastPurge = DateTime.MinValue;
+    private static int _lastPurgeUserId;
     private readonly AppDbContext _db;
     private readonly UserSession _session;
 
@@ -110,12 +111,14 @@ public class TrashService
     public async Task<List<TrashEntry>> GetAllAsync()
     {
         int userId = _session.RequireUserId();
-        // The purge runs at most once an hour, and _lastPurge is shared by every instance. It is
-        // set before the await so a second call in the same hour does not purge again. For
-        // example, of calls at minute 0 and minute 40, only the first purges.
-        if (DateTime.Now - _lastPurge > TimeSpan.FromHours(1))
+        // The purge runs at most once an hour for the same user, and _lastPurge is shared by every
+        // instance. It is set before the await so a second call in the same hour does not purge
+        // again. For example, of calls at minute 0 and minute 40, only the first purges; another
+        // user's call purges that user's entries.
+        if (DateTime.Now - _lastPurge > TimeSpan.FromHours(1) || _lastPurgeUserId != userId)
         {
             _lastPurge = DateTime.Now;
+            _lastPurgeUserId = userId;
             await PurgeExpiredAsync();
         }
         return (await _db.TrashEntries

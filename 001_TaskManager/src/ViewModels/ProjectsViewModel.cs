@@ -110,6 +110,8 @@ namespace TaskManager.ViewModels
                         if (existing != null)
                         {
                             GroupSyncService.ApplyTo(dto, existing.Project);
+                            // A new item takes the listed one's place, so the row shows the room copy.
+                            Projects[Projects.IndexOf(existing)] = new ProjectItemViewModel(existing.Project);
                             if (existing.Project.Id != 0)
                             {
                                 try { await _projectService.UpdateAsync(existing.Project); } catch { }
@@ -235,13 +237,14 @@ namespace TaskManager.ViewModels
                 return;
 
             // Only local rows are deleted from storage. The room copy is deleted whenever a
-            // RemoteId exists, and failures there are ignored.
+            // RemoteId exists; a failure there is ignored, but a project that lives only in the
+            // room then stays listed.
             if (!item.IsRemote)
                 await _projectService.DeleteAsync(item.Project.Id);
 
             if (!string.IsNullOrWhiteSpace(item.Project.RemoteId))
             {
-                try { await _groupSyncService.DeleteProjectAsync(item.Project.RemoteId); } catch { }
+                try { await _groupSyncService.DeleteProjectAsync(item.Project.RemoteId); } catch { if (item.IsRemote) return; }
             }
 
             Projects.Remove(item);

@@ -178,7 +178,8 @@ public partial class TaskDetailViewModel : ObservableObject
             ? (DateTime.Now - _activeEntry.StartedAt).TotalSeconds
             : 0);
         var elapsed = TimeSpan.FromSeconds(total);
-        ElapsedDisplay = elapsed.ToString(@"hh\:mm\:ss");
+        // Whole hours, so a day or more shows as 24 hours and up.
+        ElapsedDisplay = $"{(int)elapsed.TotalHours:00}:{elapsed:mm\\:ss}";
     }
 
     private void UpdateTotalDisplay(List<TimeEntry> entries)

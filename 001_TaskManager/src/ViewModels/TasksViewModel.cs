@@ -320,19 +320,24 @@ public partial class TasksViewModel : ObservableObject
         var openedFolderId = OpenedFolder?.Id;
         _taskService.RefreshTrackedData();
 
+        // Each list is cleared only once its rows are read, so a load that overlaps another still
+        // fills it once.
+        var projects = await _projectService.GetAllAsync();
         Projects.Clear();
-        foreach (var project in await _projectService.GetAllAsync())
+        foreach (var project in projects)
             Projects.Add(project);
 
+        var folders = await _folderService.GetAllAsync();
         Folders.Clear();
-        foreach (var folder in await _folderService.GetAllAsync())
+        foreach (var folder in folders)
             Folders.Add(folder);
         ResyncOpenedFolder(openedFolderId);
 
         await ReloadFilesAsync(refresh: false);
 
+        var tasks = await _taskService.GetAllAsync();
         Tasks.Clear();
-        foreach (var task in await _taskService.GetAllAsync())
+        foreach (var task in tasks)
             Tasks.Add(task);
 
         // The merge must come after Tasks is refilled. Tasks.Clear also dropped the ghost rows,
