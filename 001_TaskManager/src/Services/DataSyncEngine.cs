@@ -108,7 +108,7 @@ public partial class DataSyncEngine
             // Push then pull, parent before child so foreign keys always resolve.
             await SyncProjectsAsync(db, userId, token);
             await SyncAllFoldersAsync(db, userId, token);
-            await SyncUserDataCoreAsync(userId, token, db);
+            await SyncTasksAsync(userId, token, db);
             await SyncNotesAsync(userId, token, db);
             await SyncTimeEntriesAsync(userId, token, db);
             await PushPausedTimeSessionsAsync(userId, token, db);

@@ -16,7 +16,7 @@ public partial class DataSyncEngine
     /// locally, or edited locally after the server copy, are not overwritten,
     /// and blank server values do not replace filled local ones.
     /// </summary>
-    private async Task SyncUserDataCoreAsync(int userId, string token, AppDbContext db)
+    private async Task SyncTasksAsync(int userId, string token, AppDbContext db)
     {
         // Projects without a SyncUid are left out, so their tasks push with a null ProjectId.
         var projectIdToUid = await db.Projects
