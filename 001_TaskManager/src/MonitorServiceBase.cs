@@ -31,7 +31,7 @@ namespace TaskManager
 		/// <summary>
 		/// 触发器状态
 		/// </summary>
-		private TimerState _timer;
+		private TimerState _timerState;
 		
 		/// <summary>
 		/// 指示是否处于暂停状态
@@ -222,8 +222,8 @@ namespace TaskManager
 		public virtual TimerState TimerState
 		{
 			// Set by the entry when it first enables the timer; it stays null until then.
-			get { return _timer; }
-			set { _timer = value; }
+			get { return _timerState; }
+			set { _timerState = value; }
 		}
 
 		/// <summary>
