@@ -13,7 +13,7 @@ public partial class DataSyncEngine
             .Select(f => new { f.Id, f.SyncUid }).ToDictionaryAsync(x => x.Id, x => x.SyncUid);
         var folderIdByUid = folderUidById.ToDictionary(kv => kv.Value!, kv => kv.Key);
 
-        // 1a) Lokale Änderungen hochschieben.
+        // Lokale Änderungen hochschieben.
         var dirty = await db.FolderFiles.Where(f => f.UserId == userId && f.SyncDirty && f.DeletedAt == null).ToListAsync();
         foreach (var file in dirty)
         {
@@ -70,7 +70,7 @@ public partial class DataSyncEngine
         }
         await db.SaveChangesAsync();
 
-        // 1b) Lokale Löschungen nachziehen.
+        // Lokale Löschungen nachziehen.
         var fileUidDeletes = await db.SyncDeleteOutbox.Where(o => o.UserId == userId && o.EntityType == "file").ToListAsync();
         foreach (var del in fileUidDeletes)
         {
@@ -81,7 +81,7 @@ public partial class DataSyncEngine
         }
         await db.SaveChangesAsync();
 
-        // 2) Fehlendes/Neues vom Server ziehen.
+        // Fehlendes/Neues vom Server ziehen.
         List<FolderFileSyncDto> remote;
         // A failed listing returns before reconciliation, so nothing is cleared locally on the
         // strength of an empty list.
