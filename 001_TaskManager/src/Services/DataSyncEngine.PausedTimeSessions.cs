@@ -6,7 +6,7 @@ namespace TaskManager.Services;
 
 public partial class DataSyncEngine
 {
-    private async Task PushPausedTimeSessionsAsync(int userId, string token, AppDbContext db)
+    private async Task SyncPausedTimeSessionsAsync(int userId, string token, AppDbContext db)
     {
         // Sessions reference tasks by their server UID, so the local TaskId is mapped to that UID on the
         // way up and back to a local TaskId on the way down.

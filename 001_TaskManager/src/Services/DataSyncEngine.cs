@@ -111,7 +111,7 @@ public partial class DataSyncEngine
             await SyncTasksAsync(userId, token, db);
             await SyncNotesAsync(userId, token, db);
             await SyncTimeEntriesAsync(userId, token, db);
-            await PushPausedTimeSessionsAsync(userId, token, db);
+            await SyncPausedTimeSessionsAsync(userId, token, db);
             await SyncUserFilesAsync(db, userId, token);
         }
         catch (Exception ex) { SyncDiagnostics.Write("Sync pass failed: " + ex.GetType().Name); }
