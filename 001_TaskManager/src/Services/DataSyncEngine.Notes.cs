@@ -13,15 +13,15 @@ public partial class DataSyncEngine
     // Sticky notes.
     private async Task SyncNotesAsync(int userId, string? token, AppDbContext db)
     {
-        var projectIdByLocal = await db.Projects
+        var projectUidById = await db.Projects
             .Where(p => p.UserId == userId && p.SyncUid != null)
             .Select(p => new { p.Id, p.SyncUid }).ToDictionaryAsync(x => x.Id, x => x.SyncUid!);
-        var folderIdByLocal = await db.Folders
+        var folderUidById = await db.Folders
             .Where(f => f.UserId == userId && f.SyncUid != null)
             .Select(f => new { f.Id, f.SyncUid }).ToDictionaryAsync(x => x.Id, x => x.SyncUid!);
         // Each SyncUid must be unique per user, or ToDictionary throws on the duplicate key.
-        var projIdByUid = projectIdByLocal.ToDictionary(kv => kv.Value, kv => kv.Key);
-        var foldIdByUid = folderIdByLocal.ToDictionary(kv => kv.Value, kv => kv.Key);
+        var projIdByUid = projectUidById.ToDictionary(kv => kv.Value, kv => kv.Key);
+        var foldIdByUid = folderUidById.ToDictionary(kv => kv.Value, kv => kv.Key);
 
         var dirty = await db.StickyNotes.Where(n => n.UserId == userId && n.SyncDirty).ToListAsync();
         foreach (var note in dirty)
@@ -34,8 +34,8 @@ public partial class DataSyncEngine
                     Title = note.Title,
                     Content = note.Content,
                     Color = note.Color,
-                    FolderId = note.FolderId is int fl && folderIdByLocal.TryGetValue(fl, out var fu) ? fu : null,
-                    ProjectId = note.ProjectId is int pl && projectIdByLocal.TryGetValue(pl, out var pu) ? pu : null,
+                    FolderId = note.FolderId is int fl && folderUidById.TryGetValue(fl, out var fu) ? fu : null,
+                    ProjectId = note.ProjectId is int pl && projectUidById.TryGetValue(pl, out var pu) ? pu : null,
                     DueDate = note.DueDate,
                     SortOrder = note.SortOrder,
                     PosX = note.Left,
