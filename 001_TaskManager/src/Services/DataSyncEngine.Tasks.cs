@@ -122,10 +122,10 @@ public partial class DataSyncEngine
         // This set joins the uids of every task that was dirty this round with those of the queued
         // deletes, whether or not the push succeeded. Server rows with these uids are skipped, so
         // a pushed or just-deleted task is not overwritten by the server copy.
-        var deletedUids = DataSyncEngine.UidSet(dirtyTasks.Select(t => t.SyncUid), pendingDeletes.Select(d => d.SyncUid));
+        var pendingUids = DataSyncEngine.UidSet(dirtyTasks.Select(t => t.SyncUid), pendingDeletes.Select(d => d.SyncUid));
         foreach (var dto in remote)
         {
-            if (dto.Id == null || deletedUids.Contains(dto.Id!))
+            if (dto.Id == null || pendingUids.Contains(dto.Id!))
                 continue;
             var task = await db.Tasks.Include(t => t.SubTasks)
                 .FirstOrDefaultAsync(t => t.UserId == userId && t.SyncUid == dto.Id);
@@ -197,6 +197,6 @@ public partial class DataSyncEngine
 
         var localTasks = await db.Tasks.Where(t => t.UserId == userId).ToListAsync();
         // The uid set passed on joins the server list with this round's pushed and deleted uids.
-        await ReconcileDeletedOnServerAsync(localTasks, db, DataSyncEngine.UidSet(remote.Select(r => r.Id), deletedUids));
+        await ReconcileDeletedOnServerAsync(localTasks, db, DataSyncEngine.UidSet(remote.Select(r => r.Id), pendingUids));
     }
 }
