@@ -278,7 +278,7 @@ public class AppDbContext : DbContext
         // This depends on the IsContainer, IconKind, IsFavorite and ParentId columns and the
         // FolderFiles table. All of those are ensured above, so this call must stay after them.
         AdoptStrayItemsIntoContainers(connection);
-        RemoveCategoryFeature(connection);
+        EnsureCategoriesTable(connection);
         EnsureColumn(connection, "Tasks", "SortOrder", "INTEGER NOT NULL DEFAULT 0");
         EnsureColumn(connection, "StickyNotes", "SortOrder", "INTEGER NOT NULL DEFAULT 0");
         EnsureAlarmsTable(connection);
@@ -341,7 +341,7 @@ public class AppDbContext : DbContext
     }
 
     /// <summary>Categories were removed from the app; this only makes sure an empty Categories table exists.</summary>
-    private static void RemoveCategoryFeature(System.Data.Common.DbConnection connection)
+    private static void EnsureCategoriesTable(System.Data.Common.DbConnection connection)
     {
         using var command = connection.CreateCommand();
         // IF NOT EXISTS makes this a no-op on every run after the first, and it never drops or
