@@ -166,14 +166,14 @@ public class FolderService
         {
             // The first level hangs under parentId, and each later level hangs under the folder
             // just resolved.
-            var level = current?.Id ?? parentId;
+            var levelParentId = current?.Id ?? parentId;
             var existing = all.FirstOrDefault(f =>
-                f.ParentId == level &&
+                f.ParentId == levelParentId &&
                 string.Equals(f.Name, name, StringComparison.CurrentCultureIgnoreCase));
 
             if (existing is null)
             {
-                var f = await AddAsync(name, level, color);
+                var f = await AddAsync(name, levelParentId, color);
                 all.Add(f);
                 created.Add(f);
                 current = f;
