@@ -300,8 +300,8 @@ public class TrashService
         else if (entity is SubTask sub)
         {
             // إن كانت أمُّ المهمة الفرعية محذوفة فلا تُستعاد.
-            bool mother = await _db.Tasks.AnyAsync(t => t.Id == sub.TaskItemId);
-            if (!mother)
+            bool parentExists = await _db.Tasks.AnyAsync(t => t.Id == sub.TaskItemId);
+            if (!parentExists)
                 throw new InvalidOperationException("المهمة الأم لهذه المهمة الفرعية محذوفة؛ استعد المهمة أولًا.");
         }
     }
@@ -369,8 +369,8 @@ public class TrashService
         if (members.SubFolders.Count == 0 && members.FileFolders.Count == 0)
         {
             // قيد بصيغة المعرّفات فقط: المحتوى الموجود يُعاد ربطه بالمجلد.
-            foreach (var day in await _db.Folders.Where(f => f.UserId == userId && members!.Folders.Contains(f.Id)).ToListAsync())
-                day.ParentId = folder.Id;
+            foreach (var childFolder in await _db.Folders.Where(f => f.UserId == userId && members!.Folders.Contains(f.Id)).ToListAsync())
+                childFolder.ParentId = folder.Id;
             foreach (var file in await _db.FolderFiles.Where(f => f.UserId == userId && members!.Files.Contains(f.Id)).ToListAsync())
                 file.FolderId = folder.Id;
             foreach (var taskRow in await _db.Tasks.Where(x => x.UserId == userId && members!.Tasks.Contains(x.Id)).ToListAsync())
