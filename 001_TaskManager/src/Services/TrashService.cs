@@ -369,13 +369,13 @@ public class TrashService
         if (members.SubFolders.Count == 0 && members.FileFolders.Count == 0)
         {
             // قيد بصيغة المعرّفات فقط: المحتوى الموجود يُعاد ربطه بالمجلد.
-            foreach (var childFolder in await _db.Folders.Where(f => f.UserId == userId && members!.Folders.Contains(f.Id)).ToListAsync())
+            foreach (var childFolder in await _db.Folders.Where(f => f.UserId == userId && members.Folders.Contains(f.Id)).ToListAsync())
                 childFolder.ParentId = folder.Id;
-            foreach (var file in await _db.FolderFiles.Where(f => f.UserId == userId && members!.Files.Contains(f.Id)).ToListAsync())
+            foreach (var file in await _db.FolderFiles.Where(f => f.UserId == userId && members.Files.Contains(f.Id)).ToListAsync())
                 file.FolderId = folder.Id;
-            foreach (var taskRow in await _db.Tasks.Where(x => x.UserId == userId && members!.Tasks.Contains(x.Id)).ToListAsync())
+            foreach (var taskRow in await _db.Tasks.Where(x => x.UserId == userId && members.Tasks.Contains(x.Id)).ToListAsync())
                 taskRow.FolderId = folder.Id;
-            foreach (var note in await _db.StickyNotes.Where(n => n.UserId == userId && members!.Notes.Contains(n.Id)).ToListAsync())
+            foreach (var note in await _db.StickyNotes.Where(n => n.UserId == userId && members.Notes.Contains(n.Id)).ToListAsync())
                 note.FolderId = folder.Id;
         }
         // Tasks, notes and file changes are committed together in this one save.
