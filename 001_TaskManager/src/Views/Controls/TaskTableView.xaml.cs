@@ -93,12 +93,12 @@ public partial class TaskTableView : UserControl
         }
 
         // عنوان المهمة ينقل مباشرة إلى صفحة تفاصيل المهمة.
-        if (FindAncestorWithTag(e.OriginalSource as DependencyObject, "TaskTitleClickTarget") is FrameworkElement noteTargetFe
-            && noteTargetFe.DataContext is TaskItem noteTargetTask)
+        if (FindAncestorWithTag(e.OriginalSource as DependencyObject, "TaskTitleClickTarget") is FrameworkElement taskTitleTargetFe
+            && taskTitleTargetFe.DataContext is TaskItem taskTitleTargetTask)
         {
-            if (vm.OpenTaskDetailCommand.CanExecute(noteTargetTask))
+            if (vm.OpenTaskDetailCommand.CanExecute(taskTitleTargetTask))
             {
-                vm.OpenTaskDetailCommand.Execute(noteTargetTask);
+                vm.OpenTaskDetailCommand.Execute(taskTitleTargetTask);
             }
             e.Handled = true;
             return;
