@@ -240,9 +240,9 @@ public partial class TaskTableView : UserControl
         {
             vm.OpenedFolder = folder;
         }
-        else if (DataContext is TasksViewModel vmForReset)
+        else
         {
-            vmForReset.OpenedFolder = null;
+            vm.OpenedFolder = null;
         }
     }
 
