@@ -72,10 +72,9 @@ public partial class SmartPeriodsViewModel : ObservableObject
                 break;
             case SmartPeriod.Month:
                 start = new DateTime(today.Year, today.Month, 1);
-                var next = start.Value.AddMonths(1);
                 // One day before the next month's first gives the last day, such as February 29 in
                 // 2024.
-                end = next.AddDays(-1);
+                end = start.Value.AddMonths(1).AddDays(-1);
                 PeriodRangeLabel = start.Value.ToString("yyyy/MM");
                 break;
             default: // Year
