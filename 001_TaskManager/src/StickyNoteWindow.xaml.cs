@@ -79,8 +79,8 @@ public partial class StickyNoteWindow : Window
         {
             // The leading null element gives the list an empty "none" entry; picking it stores a
             // null ProjectId, and a note whose project is not found also lands on it.
-            ProjectComboBox.ItemsSource = new Project[1].Concat(projects.Select(p => p));
-            FolderComboBox.ItemsSource = new Folder[1].Concat(folders.Select(f => f));
+            ProjectComboBox.ItemsSource = new Project[1].Concat(projects);
+            FolderComboBox.ItemsSource = new Folder[1].Concat(folders);
 
             ProjectComboBox.SelectedItem = projects.FirstOrDefault(p => p.Id == _note.ProjectId);
             FolderComboBox.SelectedItem = folders.FirstOrDefault(f => f.Id == _note.FolderId);
