@@ -70,10 +70,9 @@ public class ExplorerItemIcon : ContentControl
 
     private void Item_PropertyChanged(object? sender, System.ComponentModel.PropertyChangedEventArgs e)
     {
-        string p = e.PropertyName ?? "";
         // Only properties that change the drawn layers trigger a rebuild; other notifications are
         // ignored.
-        if (p is "IsFavorite" or "IsLinked" or "IsBroken" or "TagColor" or "IconKind" or "Version" or "Color" or "IsCompleted" or "Source")
+        if (e.PropertyName is "IsFavorite" or "IsLinked" or "IsBroken" or "TagColor" or "IconKind" or "Version" or "Color" or "IsCompleted" or "Source")
         {
             Rebuild();
         }
@@ -113,21 +112,20 @@ public class ExplorerItemIcon : ContentControl
                 SetIcon(ContainerTile(Item, size));
                 break;
             case ExplorerItemKind.Folder:
-                ExplorerItem folderItem = Item;
                 // The folder is drawn slightly wider than tall: at size 48 it is 48 by about 41.3.
-                SetIcon(new FolderIcon { FolderColor = folderItem.Color, Width = size, Height = size * 0.86 });
+                SetIcon(new FolderIcon { FolderColor = Item.Color, Width = size, Height = size * 0.86 });
                 break;
             // A File item without File data falls to the default link tile.
             case ExplorerItemKind.File when Item.File is { } file:
                 ExplorerItem fileItem = Item;
-                var bubble = new PackIcon
+                var fileIcon = new PackIcon
                 {
                     Kind = FallbackKind(FileKinds.Of(file.Extension)),
                     Width = size * 0.8,
                     Height = size * 0.8,
                     Foreground = Brush(fileItem.Color)
                 };
-                SetIcon(bubble);
+                SetIcon(fileIcon);
                 // The glyph shows at once and the thumbnail replaces it later. The task is not
                 // awaited, so SafeThumbnailAsync swallows its errors.
                 _ = SafeThumbnailAsync(fileItem, file, size);
