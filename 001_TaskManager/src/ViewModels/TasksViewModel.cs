@@ -1156,7 +1156,7 @@ public partial class TasksViewModel : ObservableObject
         var result = await DialogHost.Show(new FolderNameDialog(
             title: parent == null ? "مجلد جديد" : "مجلد فرعي جديد",
             confirmText: "إنشاء",
-            placeholder: "",
+            initialName: "",
             subtitle: parent == null ? null : "سيُنشأ داخل: " + parent.DisplayPath,
             showColorPicker: true),
             "RootDialog") as FolderDialogResult;
@@ -1170,7 +1170,7 @@ public partial class TasksViewModel : ObservableObject
     [RelayCommand]
     private async Task NewContainerAsync()
     {
-        if (await DialogHost.Show(new FolderNameDialog(title: "حاوية جديدة", confirmText: "إنشاء", placeholder: "", showColorPicker: true), "RootDialog") is not FolderDialogResult result) return;
+        if (await DialogHost.Show(new FolderNameDialog(title: "حاوية جديدة", confirmText: "إنشاء", initialName: "", showColorPicker: true), "RootDialog") is not FolderDialogResult result) return;
         await AddContainerAsync(result.Name, result.Color, null);
         await ReloadFoldersAsync();
     }
@@ -1178,7 +1178,7 @@ public partial class TasksViewModel : ObservableObject
     [RelayCommand]
     private async Task EditFolderAsync(Folder folder)
     {
-        var result = await DialogHost.Show(new FolderNameDialog(title: "تعديل المجلد", confirmText: "حفظ", placeholder: folder.Name, currentColor: folder.Color, showColorPicker: true), "RootDialog") as FolderDialogResult;
+        var result = await DialogHost.Show(new FolderNameDialog(title: "تعديل المجلد", confirmText: "حفظ", initialName: folder.Name, currentColor: folder.Color, showColorPicker: true), "RootDialog") as FolderDialogResult;
         if (result == null) return;
 
         await _folderService.UpdateAsync(folder.Id, result.Name, result.Color);

@@ -21,16 +21,16 @@ public partial class FolderNameDialog : UserControl
     private readonly string _currentColor;
 
     /// <summary>
-    /// The name box starts with placeholder, since renaming passes the folder's current name
+    /// The name box starts with initialName, since renaming passes the folder's current name
     /// there.
     /// </summary>
-    public FolderNameDialog(string title, string confirmText, string placeholder, string? subtitle = null,
+    public FolderNameDialog(string title, string confirmText, string initialName, string? subtitle = null,
         string? currentColor = null, bool showColorPicker = false)
     {
         InitializeComponent();
         TitleText.Text = title;
         ConfirmButton.Content = confirmText;
-        NameBox.Text = placeholder;
+        NameBox.Text = initialName;
         _currentColor = currentColor ?? FolderColors.Palette[0];
 
         if (subtitle != null)
