@@ -23,6 +23,6 @@ public enum SmartPeriod { Today, Week, Month, Year }
 
 /// <summary>
 /// How far room members may change each other's items: tasks only under RestrictedEdit, projects
-/// only under EditableByAll. ProjectSharingMode is the same enum under another name.
+/// only under EditableByAll.
 /// </summary>
 public enum TaskSharingMode { ReadOnly, RestrictedEdit, EditableByAll }

@@ -191,7 +191,7 @@ namespace TaskManager.ViewModels
             {
                 // Others' projects can be edited only in EditableByAll mode; otherwise the command
                 // does nothing.
-                if (config.SharingMode != ProjectSharingMode.EditableByAll) return;
+                if (config.SharingMode != TaskSharingMode.EditableByAll) return;
                 var dialog = new ProjectEditDialog();
                 var dialogVm = new ProjectEditDialogViewModel("تعديل المشروع", item.Project, ColorPalette);
                 dialog.DataContext = dialogVm;
@@ -229,7 +229,7 @@ namespace TaskManager.ViewModels
         {
             var config = _syncConfigService.Load();
             // The same sharing rule as editing applies to deleting others' projects.
-            if (item.IsRemote && config.SharingMode != ProjectSharingMode.EditableByAll) return;
+            if (item.IsRemote && config.SharingMode != TaskSharingMode.EditableByAll) return;
             var confirm = await DialogHost.Show(
                 new ConfirmDialog($"هل تريد حذف مشروع \"{item.Name}\"؟ لن يتم حذف مهامه، وسيتم فقط إلغاء ربطها بالمشروع."),
                 "RootDialog");
