@@ -5,7 +5,7 @@ namespace TaskManager.Views.Dialogs;
 public partial class WhatsAppChoiceDialog : UserControl
 {
     /// <summary>
-    /// The layout holds only an empty grid with a margin.
+    /// Asks how to get in touch; the dialog closes with "whatsapp", "number" or, on cancel, nothing.
     /// </summary>
     public WhatsAppChoiceDialog() => InitializeComponent();
 }
