@@ -69,9 +69,6 @@ namespace VersionCheck
 
         public class CompletedEventArgs : EventArgs
         {
-            private readonly object _sender;
-            private readonly CompletedEventArgs _e;
-
             //trueなら最新版を使用中
             public bool IsNewestVersion = false;
         }
@@ -96,7 +93,7 @@ namespace VersionCheck
         /// </summary>
         private void _browser_DocumentCompleted(object sender, WebBrowserDocumentCompletedEventArgs e)
         {
-            var isGetDate = false;
+            var isGetVersion = false;
             try
             {
                 var doc = _browser.Document;
@@ -104,8 +101,7 @@ namespace VersionCheck
                 var items = Regex.Split(doc.Body.InnerText, "\r\n");
                 foreach (var item in items)
                 {
-                    int _ind = item.IndexOf(AppName);
-                    if (_ind > -1)
+                    if (item.IndexOf(AppName) > -1)
                     {
                         //バージョンの取っ手くる
                         if (item.IndexOf(@"Version") > -1)
@@ -116,11 +112,11 @@ namespace VersionCheck
                             // Every matching line overwrites the previous one, so the last match
                             // in the page wins.
                             NewestVersion = item.Substring(ind);
-                            isGetDate = true;
+                            isGetVersion = true;
                         }
                     }
                 }
-                if (isGetDate)
+                if (isGetVersion)
                 {
                     var e2 = new CompletedEventArgs();
                     Version = GetProjectManagerVersion();
@@ -137,9 +133,8 @@ namespace VersionCheck
                     Application.Exit();
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                string x = ex.Message;
                 // Any failure, such as a non-numeric version part, ends the program without a
                 // notice.
                 Application.Exit();
@@ -151,9 +146,9 @@ namespace VersionCheck
         /// Compares dot-separated parts as integers from the left and returns true when the
         /// installed one is equal or newer.
         /// </summary>
-        private bool CheckNewestVersion(string NewestVersion, string thisVersion)
+        private bool CheckNewestVersion(string newestVersion, string thisVersion)
         {
-            var newestVer = Strings.Split(NewestVersion, ".");
+            var newestVer = Strings.Split(newestVersion, ".");
             var thisVer = Strings.Split(thisVersion, ".");
             for (int i = 0; i < newestVer.Length; i++)
             {
@@ -181,9 +176,9 @@ namespace VersionCheck
             // Looks only in the working directory; if the file is absent the result is empty and
             // the comparison throws.
             string[] files = Directory.GetFiles(Environment.CurrentDirectory, "TaskManager.exe");
-            foreach (string folder in files)
+            foreach (string file in files)
             {
-                var pInfo = FileVersionInfo.GetVersionInfo(folder);
+                var pInfo = FileVersionInfo.GetVersionInfo(file);
                 version = pInfo.FileVersion;
             }
             return version;
